@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.Intrinsics.X86
 Imports System.Security.Cryptography
 
 ''' <summary>

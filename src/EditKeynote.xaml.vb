@@ -105,8 +105,8 @@ Public Class EditKeynote
         If Not IsAlphaNumeric(txtKeynoteNo.Text) Then
             lblError.Content = ("Keynote number must")
             lblError2.Content = ("be alphanumeric")
-            lblError.Visibility = Windows.Visibility.Visible
-            lblError2.Visibility = Windows.Visibility.Visible
+            lblError.Visibility = System.Windows.Visibility.Visible
+            lblError2.Visibility = System.Windows.Visibility.Visible
             btnOK.IsEnabled = False
             AddHandler txtKeynoteNo.TextChanged, AddressOf KeynoteNo_TextChanged
             Exit Sub
@@ -116,16 +116,16 @@ Public Class EditKeynote
                 If kn.ToLower = txtKeynoteNo.Text.ToLower Then
                     lblError.Content = ("Error:")
                     lblError2.Content = ("Number already in use.")
-                    lblError.Visibility = Windows.Visibility.Visible
-                    lblError2.Visibility = Windows.Visibility.Visible
+                    lblError.Visibility = System.Windows.Visibility.Visible
+                    lblError2.Visibility = System.Windows.Visibility.Visible
                     btnOK.IsEnabled = False
                     AddHandler txtKeynoteNo.TextChanged, AddressOf KeynoteNo_TextChanged
                     Exit Sub
                 End If
             Next
         End If
-        lblError.Visibility = Windows.Visibility.Hidden
-        lblError2.Visibility = Windows.Visibility.Hidden
+        lblError.Visibility = System.Windows.Visibility.Hidden
+        lblError2.Visibility = System.Windows.Visibility.Hidden
 
         Dim selectionStartPos As Integer = txtKeynoteNo.SelectionStart
         Dim selectionLenght As Integer = txtKeynoteNo.SelectionLength

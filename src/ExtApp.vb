@@ -275,9 +275,9 @@ Partial Public Class ExtApp
         Dim doc As Document = CType(args, RevitAPIPostDocEventArgs).Document
 
         Dim VM As VM_Main = SharedCode.SharedVM
-        SharedCode.SharedVM.PBarVisibility = System.Windows.Visibility.Visible
 
         If VM IsNot Nothing Then
+            SharedCode.SharedVM.PBarVisibility = System.Windows.Visibility.Visible
             Dim pGuid As Cl_SelectedProject = SharedCode.readPGUIDData(doc)
 
             If pGuid IsNot Nothing Then
@@ -295,7 +295,7 @@ Partial Public Class ExtApp
 
         SharedCode.Logger("Finshed Reloading Spec... ")
 
-        SharedCode.SharedVM.PBarVisibility = System.Windows.Visibility.Hidden
+        If VM IsNot Nothing Then SharedCode.SharedVM.PBarVisibility = System.Windows.Visibility.Hidden
 
     End Sub
 

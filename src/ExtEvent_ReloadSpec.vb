@@ -35,6 +35,7 @@ Public Class ExtEvent_ReloadSpec
 				Dim msg As String = "The Keynote Table is currently checked out by " & om & ". Please try again later."
 				TaskDialog.Show("Keynote Table Checked Out", msg)
 				SharedVM.PBarVisibility = Visibility.Hidden
+				ManRefresh = False
 				Exit Sub
 			End If
 		End If

@@ -27,10 +27,9 @@ Public Class Frm_Audit
 					For Each unassignedElement As Audit_UnassignedElements In dataGrid.SelectedItems
 						' Rows owned by another user are skipped without a message.
 						If _doc.Application.Username = unassignedElement.Owner Then
-							' The comparison text keeps its leading space and must match the list
-							' entry exactly. A row leaving that state gets the keynote but is not
-							' marked for writing.
-							If unassignedElement.NewAssignedKeynote.ToLower = " leave unassigned" Then
+							' Choosing LEAVE UNASSIGNED shows the choice on the row but does not
+							' mark it for writing.
+							If item.KeyNoteNo.ToLower = "leave unassigned" Then
 								unassignedElement.NewAssignedKeynote = item.KeyNoteNo
 								unassignedElement.Modified = False
 							Else

@@ -212,10 +212,10 @@ Class KNTagsUpdater
     ''' Any result other than Yes counts as declining.
     ''' </summary>
     Private Function displayWarning(oldtxt As String, newtxt As String) As Boolean
-        Dim rslt As Windows.Forms.DialogResult = Windows.Forms.MessageBox.Show("You are about to replace Keynote " & oldtxt & " with new keynote " & newtxt & _
+        Dim rslt As System.Windows.Forms.DialogResult = System.Windows.Forms.MessageBox.Show("You are about to replace Keynote " & oldtxt & " with new keynote " & newtxt & _
                                                                                     "  This will effect all instances of this element in this project.  Are you sure you want to do this?", "Keynote Warning.", _
-                                                                                    Windows.Forms.MessageBoxButtons.YesNo, Windows.Forms.MessageBoxIcon.Question)
-        If rslt = Windows.Forms.DialogResult.Yes Then
+                                                                                    System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question)
+        If rslt = System.Windows.Forms.DialogResult.Yes Then
             Return True
         Else
             Return False
@@ -261,7 +261,7 @@ Class KNParmUpdater
             Dim doc As Document = data.GetDocument()
             Dim collector As ICollection(Of ElementId) = data.GetModifiedElementIds()
             For Each id As ElementId In collector
-                Dim elem As Element = cDoc.GetElement(id)
+                Dim elem As Element = doc.GetElement(id)
                 Dim param1 As Parameter = elem.Parameter(BuiltInParameter.KEYNOTE_PARAM)
                 If Not param1 Is Nothing Then
 

@@ -82,7 +82,7 @@ Partial Public Class MKPalette
             Dim groupSharedData_Practice = myViewModel.Mk_SpecSummary.data.specData.ToList.Where(Function(e) e.spectype = "External" AndAlso e.specStatus = "Editing").OrderBy(Function(e) e.practiceName).ToList.GroupBy(Function(e) e.practiceName)
             ' Shared lists only External specs with status Editing, grouped by practice.
             For Each itmPractice In groupSharedData_Practice
-                Dim companyNode_SpecSummary As New NodeData_SpecSummary With {.Title = itmPractice.Key.ToString(), .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
+                Dim companyNode_SpecSummary As New NodeData_SpecSummary With {.Id = Guid.NewGuid().ToString(), .Title = itmPractice.Key.ToString(), .SubNodes = New ObservableCollection(Of NodeData_SpecSummary), .ParentNode = specNode_SpecShared.Id}
                 specNode_SpecShared.SubNodes.Add(companyNode_SpecSummary)
 
                 ' This finds the current practice's group again and regroups it by project, sorted
@@ -90,11 +90,11 @@ Partial Public Class MKPalette
                 Dim groupSharedData_projectName2 = groupSharedData_Practice.Where(Function(e) e.First.practiceName = itmPractice.Key.ToString).FirstOrDefault.ToList.GroupBy(Function(e) e.projectName).OrderBy(Function(e) e.Key)
 
                 For Each itmProject In groupSharedData_projectName2
-                    Dim projectNode_SpecSummary As New NodeData_SpecSummary With {.Title = itmProject.Key.ToString(), .Level = 2, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
+                    Dim projectNode_SpecSummary As New NodeData_SpecSummary With {.Id = Guid.NewGuid().ToString(), .Title = itmProject.Key.ToString(), .Level = 2, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary), .ParentNode = companyNode_SpecSummary.Id}
 
 
                     For Each itmSpecData In itmProject
-                        Dim specItem As New NodeData_SpecSummary With {.Title = itmSpecData.specificationName, .MkData = itmSpecData, .ParentNode = projectNode_SpecSummary.Id, .Level = 3}
+                        Dim specItem As New NodeData_SpecSummary With {.Id = Guid.NewGuid().ToString(), .Title = itmSpecData.specificationName, .MkData = itmSpecData, .ParentNode = projectNode_SpecSummary.Id, .Level = 3}
                         projectNode_SpecSummary.SubNodes.Add(specItem)
                     Next
                     companyNode_SpecSummary.SubNodes.Add(projectNode_SpecSummary)
@@ -240,8 +240,7 @@ Partial Public Class MKPalette
                         ' The match is a case-insensitive substring test, because tokens are
                         ' stored lowercased.
                         If uItm.Title.ToString.ToLower.Contains(tItm) Then
-                            Dim tItm2 = uItm
-                            tItm2.SubNodes.Clear()
+                            Dim tItm2 As New NodeData_SpecDetail With {.Number = uItm.Number, .Title = uItm.Title, .LineTwoText = uItm.LineTwoText, .DetailNoteViz = uItm.DetailNoteViz, .NodeStyle = uItm.NodeStyle, .UpToDate = uItm.UpToDate, .IsSoftDeleted = uItm.IsSoftDeleted, .pNodeNumber = uItm.pNodeNumber, .MkRawNodeData = uItm.MkRawNodeData, .cl_kn_NextGenDoc = uItm.cl_kn_NextGenDoc, .SubNodes = New ObservableCollection(Of NodeData_SpecDetail)}
                             newFilteredNodes.Add(tItm2)
                         End If
 

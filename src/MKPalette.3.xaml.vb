@@ -679,9 +679,9 @@ Partial Public Class MKPalette
                 Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
 
                 'This is a non-custom keynote being modified.
-                Dim nodeToRefresh As TreeViewNode = findKeynoteNodeinTreeView(kn.keynoteID_Masterspec, False)
+                Dim nodeToRefresh As TreeViewNode = findKeynoteNodeinTreeView(kn.keynoteID_Dortedex, False)
 
-                MkViewModel.modifyKeynote(nodeToRefresh, kn.keynoteGUID, kn.keynoteID_Masterspec, formatCaseString(kn.keynoteText), formatCaseString(kn.keynoteText2), False, False)
+                MkViewModel.modifyKeynote(nodeToRefresh, kn.keynoteGUID, kn.keynoteID_Dortedex, formatCaseString(kn.keynoteText), formatCaseString(kn.keynoteText2), False, False)
 
             End If
 

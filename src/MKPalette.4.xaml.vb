@@ -97,7 +97,7 @@ Partial Public Class MKPalette
             If ed IsNot Nothing Then
                 ' Standard keynotes and clauses keep their fixed number. Only the custom branch
                 ' passes a number taken from the dialog.
-                vmMainNS.modifyKeynote(_rmcNode, keynoteItem.keynoteGUID, keynoteItem.keynoteID_Masterspec, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False, False)
+                vmMainNS.modifyKeynote(_rmcNode, keynoteItem.keynoteGUID, keynoteItem.keynoteID_Dortedex, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False, False)
             End If
         ElseIf _rmcNode.Content.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Claus) Then
             clauseData = _rmcNode.Content.MkRawNodeData
@@ -161,7 +161,7 @@ Partial Public Class MKPalette
             vm1 = FindResource("MyViewModelInstance")
             If Not vm1 Is Nothing Then
                 Dim vmMainNS As VM_Main = TryCast(vm1, VM_Main)
-                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Masterspec, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), True, False)
+                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Dortedex, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), True, False)
             End If
 
 
@@ -195,7 +195,7 @@ Partial Public Class MKPalette
                 Dim vmMainNS As VM_Main = TryCast(vm1, VM_Main)
                 ' Reinstating sends the stored texts back unchanged with the delete flag cleared,
                 ' so the wording stays the same.
-                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Masterspec, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), False, False)
+                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Dortedex, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), False, False)
 
             End If
 

@@ -393,17 +393,17 @@ Module SharedCode
                                 ' tried.
                                 Dim currentKN As String = ""
                                 Try
-                                    currentKN = elem.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
+                                    currentKN = elem.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
+                                    If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
+                                    If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
                                 Catch ex As Exception
 
                                 End Try
@@ -432,19 +432,19 @@ Module SharedCode
                         Else
                             Dim currentKN As String = ""
                             Try
-                                currentKN = elem.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
+                                currentKN = elem.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
                             Catch ex As Exception
 
                             End Try
 
                             Try
-                                If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
+                                If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
                             Catch ex As Exception
 
                             End Try
 
                             Try
-                                If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
+                                If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
                             Catch ex As Exception
 
                             End Try
@@ -614,7 +614,7 @@ canceledit:
     Public Function getKNInfoFromElement(ByVal id As ElementId, ByVal formdoc As Document) As cl_kn_NextGenDoc
         Try
             Dim elKn = formdoc.GetElement(id)
-            Dim elkNStr = elKn.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
+            Dim elkNStr = elKn.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
 
             If elkNStr = "Orphaned" Then
                 Dim x As New cl_kn_NextGenDoc
@@ -646,7 +646,7 @@ canceledit:
     Public Function getKNInfoFromTag(ByVal id As ElementId, ByVal formdoc As Document) As cl_kn_NextGenDoc
         Try
             Dim elKn = formdoc.GetElement(id)
-            Dim elkNStr = elKn.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
+            Dim elkNStr = elKn.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
 
             If elkNStr = "Orphaned" Then
                 Dim x As New cl_kn_NextGenDoc
@@ -789,17 +789,17 @@ canceledit:
                             Else
                                 Dim currentKN As String = ""
                                 Try
-                                    currentKN = elem.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
+                                    currentKN = elem.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
+                                    If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
+                                    If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
                                 Catch ex As Exception
 
                                 End Try
@@ -827,19 +827,19 @@ canceledit:
                         Else
                             Dim currentKN As String = ""
                             Try
-                                currentKN = elem.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
+                                currentKN = elem.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString
                             Catch ex As Exception
 
                             End Try
 
                             Try
-                                If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
+                                If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString
                             Catch ex As Exception
 
                             End Try
 
                             Try
-                                If currentKN = "" Then currentKN = elem.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
+                                If currentKN = "" Then currentKN = elem.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString
                             Catch ex As Exception
 
                             End Try
@@ -926,8 +926,8 @@ canceledit:
                                 ' element lacking one of the three keynote parameters only rolls
                                 ' back that write, and the others still apply.
                                 superTrans.Start()
-                                If revitElement.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString <> "Orphaned" Then
-                                    revitElement.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Removed")
+                                If revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).AsString <> "Orphaned" Then
+                                    revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Removed")
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
@@ -938,8 +938,8 @@ canceledit:
 
                             Try
                                 superTrans.Start()
-                                If revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString <> "Orphaned" Then
-                                    revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Removed")
+                                If revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsString <> "Orphaned" Then
+                                    revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Removed")
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
@@ -950,8 +950,8 @@ canceledit:
 
                             Try
                                 superTrans.Start()
-                                If revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString <> "Orphaned" Then
-                                    revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Removed")
+                                If revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).AsString <> "Orphaned" Then
+                                    revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Removed")
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
@@ -983,7 +983,7 @@ canceledit:
                                     Dim revitElement = get_cDoc.GetElement(RevitMKElement.ElementID)
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Removed")
+                                        revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Removed")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -991,7 +991,7 @@ canceledit:
 
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Removed")
+                                        revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Removed")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -999,7 +999,7 @@ canceledit:
 
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Removed")
+                                        revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Removed")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -1014,7 +1014,7 @@ canceledit:
                                     Dim revitElement = get_cDoc.GetElement(RevitMKElement.ElementID)
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Duplicate WS")
+                                        revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set("Duplicate WS")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -1022,7 +1022,7 @@ canceledit:
 
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Duplicate WS")
+                                        revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set("Duplicate WS")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -1030,7 +1030,7 @@ canceledit:
 
                                     Try
                                         superTrans.Start()
-                                        revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Duplicate WS")
+                                        revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set("Duplicate WS")
                                         superTrans.Commit()
                                     Catch ex As Exception
                                         superTrans.RollBack()
@@ -1054,7 +1054,7 @@ canceledit:
                                             ' Nothing, the type specification id is read instead.
                                             currentKN = revitElement.LookupParameter("Keynote").AsValueString
                                         Catch ex As Exception
-                                            currentKN = revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsValueString
+                                            currentKN = revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).AsValueString
                                         End Try
 
 
@@ -1086,7 +1086,7 @@ canceledit:
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.get_Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set(korgNew)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()
@@ -1094,7 +1094,7 @@ canceledit:
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set(korgNew)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()
@@ -1102,7 +1102,7 @@ canceledit:
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.get_Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set(korgNew)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()

@@ -40,7 +40,6 @@ Public Class ExtEvent_ChangeSpec
     Private _isCompleted As Boolean
     Public Property Test As String = ""
     Public Sub Execute(ByVal app As Autodesk.Revit.UI.UIApplication) Implements Autodesk.Revit.UI.IExternalEventHandler.Execute
-        SharedCode.ManRefresh = True
         SharedCode.SharedVM.Status = "Changing Spec... "
         SharedCode.SharedVM.PBarVisibility = Visibility.Visible
         Dim updatedSpecData As SpecDataRoot = Nothing
@@ -52,6 +51,7 @@ Public Class ExtEvent_ChangeSpec
             updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
             SharedCode.exportToCache(updatedSpecData)
         End Using
+        SharedCode.ManRefresh = True
 
         SharedCode.SharedVM.UseCache = True
         SharedCode.SpecGUIDHasChanged = True
