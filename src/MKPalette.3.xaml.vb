@@ -670,7 +670,7 @@ Partial Public Class MKPalette
         ' Only the two keynote types react, and the tag must be exactly one of them, not a
         ' subclass. The XAML attaches this handler only while IsSoftDeleted is False, so a
         ' soft-deleted keynote does not respond to clicks.
-        If CType(tb.Tag, Object).GetType = GetType(NS_SpecData.Keynotes) Then
+        If tb.Tag?.GetType = GetType(NS_SpecData.Keynotes) Then
             Dim kn As NS_SpecData.Keynotes = CType(tb.Tag, NS_SpecData.Keynotes)
 
             Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
@@ -686,7 +686,7 @@ Partial Public Class MKPalette
             End If
 
 
-        ElseIf CType(tb.Tag, Object).GetType = GetType(NS_SpecData.Keynotes_Custom) Then
+        ElseIf tb.Tag?.GetType = GetType(NS_SpecData.Keynotes_Custom) Then
             Dim kn As NS_SpecData.Keynotes_Custom = CType(tb.Tag, NS_SpecData.Keynotes_Custom)
 
             Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel

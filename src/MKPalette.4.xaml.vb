@@ -215,7 +215,10 @@ Partial Public Class MKPalette
         End If
     End Sub
     Private Sub treeView_SpecDetail_SelectionChanged(sender As Object, e As Syncfusion.UI.Xaml.TreeView.ItemSelectionChangedEventArgs) Handles treeView_SpecDetail.SelectionChanged
-        Dim NodeDetail As NodeData_SpecDetail = e.AddedItems.FirstOrDefault
+        addKeynoteFromRow(e.AddedItems.FirstOrDefault)
+    End Sub
+
+    Private Sub addKeynoteFromRow(NodeDetail As NodeData_SpecDetail)
         If NodeDetail Is Nothing Then
             Return
         End If

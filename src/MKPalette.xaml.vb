@@ -29,33 +29,6 @@ Partial Public Class MKPalette
     Private tokenListSpecLst As New List(Of String)
     Private NodeIsBeingDrgged As Boolean = False
 
-    Friend WithEvents mainGrid As System.Windows.Controls.Grid
-    Friend WithEvents Lbl_Top As System.Windows.Controls.Label
-    Friend WithEvents TopMenuBar As DevExpress.Xpf.Bars.MainMenuControl
-    Friend WithEvents Btn_Refresh As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents Btn_Link As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents Btn_Link2 As DevExpress.Xpf.Bars.BarSplitButtonItem
-    Friend WithEvents Btn_Audit As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents Btn_Snapshot As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents Btn_ExportSplit As DevExpress.Xpf.Bars.BarSplitButtonItem
-    Friend WithEvents Btn_Settings As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents mk_Tabs As DevExpress.Xpf.Core.DXTabControl
-    Friend WithEvents treeView As Syncfusion.UI.Xaml.TreeView.SfTreeView
-    Friend WithEvents mi_ReloadSpecs As System.Windows.Controls.MenuItem
-    Friend WithEvents treeView_SpecDetail As Syncfusion.UI.Xaml.TreeView.SfTreeView
-    Friend WithEvents mi_Edit As System.Windows.Controls.MenuItem
-    Friend WithEvents mi_Delete As System.Windows.Controls.MenuItem
-    Friend WithEvents mi_Reinstate As System.Windows.Controls.MenuItem
-    Friend WithEvents treeViewNZBC As Syncfusion.UI.Xaml.TreeView.SfTreeView
-    Friend WithEvents webview1 As Microsoft.Web.WebView2.Wpf.WebView2
-    Friend WithEvents webview2 As Microsoft.Web.WebView2.Wpf.WebView2
-    Friend WithEvents devExpress_Tokin As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents tokenEditorBehavior As DevExpress.Xpf.Editors.TokenEditorBehavior
-    Friend WithEvents devExpress_Tokin2 As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents tokenEditorBehavior2 As DevExpress.Xpf.Editors.TokenEditorBehavior
-    Friend WithEvents txtBox_StatusBar As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents pBar As DevExpress.Xpf.Editors.ProgressBarEdit
-
     'autodesk interface
     Public Sub SetupDockablePane(data As Autodesk.Revit.UI.DockablePaneProviderData) Implements Autodesk.Revit.UI.IDockablePaneProvider.SetupDockablePane
         data.FrameworkElement = Me
@@ -118,6 +91,12 @@ Partial Public Class MKPalette
             If oVM IsNot Nothing Then
                 Dim VM As VM_Main = TryCast(oVM, VM_Main)
                 If VM IsNot Nothing Then
+                    ' The spec-detail context menu runs the same paths as the menu handlers; Add
+                    ' Keynote runs the "Add" row of the clicked clause, or of the keynote's parent.
+                    VM.MkSpec_NewKeynoteBnd = New RelayCommand(Sub(p) addKeynoteFromRow(CType(If(TypeOf _rmcNode.Content.MkRawNodeData Is NS_SpecData.Claus, _rmcNode, _rmcNode.ParentNode).Content, NodeData_SpecDetail).SubNodes.FirstOrDefault(Function(n) n.MkRawNodeData Is Nothing)))
+                    VM.MkSpec_EditBnd = New RelayCommand(Sub(p) mi_Edit_Click(p, Nothing))
+                    VM.MkSpec_DeleteBnd = New RelayCommand(Sub(p) mi_Delete_Click(p, Nothing))
+                    VM.MkSpec_ReinstateBnd = New RelayCommand(Sub(p) mi_Reinstate_Click(p, Nothing))
                     If Autodesk.Revit.UI.UIThemeManager.CurrentTheme = Autodesk.Revit.UI.UITheme.Light Then
                         VM.RevitDarkMode = False
                     Else

@@ -1496,6 +1496,48 @@ canceledit:
             End Set
         End Property
 
+        ''' <summary>
+        ''' Replaces kn_NextGenDoc with one record per work section (parent "Root"), clause (parent
+        ''' its work-section number), keynote (parent its clause number) and project keynote (parent
+        ''' "Root"). A work-section number seen before marks that section and all under it
+        ''' "DuplicateWS"; keynotes under a soft-deleted clause count as deleted. KeynoteURL is the
+        ''' clause GUID for clauses and keynotes, else the record's own GUID. When map is given it
+        ''' receives each specification object with its record.
+        ''' </summary>
+        Friend Sub LoadKnNextGenDoc(ByVal spec As NS_SpecData.SpecDataRoot, Optional ByVal map As Dictionary(Of Object, cl_kn_NextGenDoc) = Nothing)
+            Dim lst As New List(Of cl_kn_NextGenDoc)
+            Dim sd As NS_SpecData.SpecData = spec?.data?.specData
+            Dim seenWS As New HashSet(Of String)
+            If sd?.specification?.workSections IsNot Nothing Then
+                For Each ws As NS_SpecData.WorkSection In sd.specification.workSections
+                    Dim wsNo As String = If(ws.workSectionCBINumber, "")
+                    Dim status As String = If(seenWS.Add(wsNo), "", "DuplicateWS")
+                    addKnRecord(lst, map, ws, wsNo, ws.workSectionTitle, "", "Root", ws.workSectionGUID, ws.workSectionGUID, "WorkSection", status, False)
+                    For Each cl As NS_SpecData.Claus In If(ws.clauses, New NS_SpecData.Claus() {})
+                        Dim softDel As String = If(cl.isSoftDeleted, "").Trim.ToLower
+                        Dim clDeleted As Boolean = (softDel = "true" OrElse softDel = "1")
+                        addKnRecord(lst, map, cl, cl.clauseNumber, cl.clauseTitle, cl.keynoteText2, wsNo, cl.clauseGUID, cl.clauseGUID, "Clause", status, clDeleted)
+                        For Each kn As NS_SpecData.Keynotes In If(cl.keynotes, New NS_SpecData.Keynotes() {})
+                            addKnRecord(lst, map, kn, kn.keynoteID_Dortedex, kn.keynoteText, kn.keynoteText2, cl.clauseNumber, kn.keynoteGUID, cl.clauseGUID, "Keynote", status, kn.isDeleted OrElse clDeleted)
+                        Next
+                    Next
+                Next
+            End If
+            If sd?.keynotes_Custom IsNot Nothing Then
+                For Each ck As NS_SpecData.Keynotes_Custom In sd.keynotes_Custom
+                    addKnRecord(lst, map, ck, ck.keynoteID_Custom, ck.keynoteText_Custom, ck.keynoteText2_Custom, "Root", ck.keynoteGUID_Custom, ck.keynoteGUID_Custom, "ProjectKeynote", "", ck.isDeleted_Custom)
+                Next
+            End If
+            ' A new list is assigned, so readers still looping over the old one are not disturbed.
+            kn_NextGenDoc = lst
+        End Sub
+
+        Private Sub addKnRecord(lst As List(Of cl_kn_NextGenDoc), map As Dictionary(Of Object, cl_kn_NextGenDoc), raw As Object, no As String, text As String, text2 As String, parent As String, guid As String, url As String, type As String, status As String, deleted As Boolean)
+            Dim rec As New cl_kn_NextGenDoc With {.KeynoteNo = If(no, ""), .KeynoteText = If(text, ""), .KeynoteText2 = If(text2, ""), .KeynoteParant = parent, .KeynoteGUID = If(guid, ""), .KeynoteURL = If(url, ""), .KeynoteType = type, .KeynoteStatus = status, .KeynoteDeleted = deleted}
+            lst.Add(rec)
+            If map IsNot Nothing Then map(raw) = rec
+        End Sub
+
         Public Property RevitMKElements As List(Of cl_ExistingRevitElements)
             Get
                 Return vRevitMKElements
