@@ -120,13 +120,28 @@ Namespace Autodesk.Revit.UI
 
     Public Class RibbonButton
         Inherits RibbonItem
+        Private ReadOnly data As ButtonData
         Friend Sub New(data As ButtonData)
             MyBase.New(data.Name, data.Text, data.ToolTip)
-            Image = data.Image
-            LargeImage = data.LargeImage
+            Me.data = data
         End Sub
+        ''' <summary>Read through to the button data, so that a button made without WPF loads no image type.</summary>
         Public Property Image As System.Windows.Media.ImageSource
+            Get
+                Return data.Image
+            End Get
+            Set(value As System.Windows.Media.ImageSource)
+                data.Image = value
+            End Set
+        End Property
         Public Property LargeImage As System.Windows.Media.ImageSource
+            Get
+                Return data.LargeImage
+            End Get
+            Set(value As System.Windows.Media.ImageSource)
+                data.LargeImage = value
+            End Set
+        End Property
     End Class
 
     Public Class PushButton
