@@ -191,7 +191,7 @@ Namespace Autodesk.Revit.UI
             If session.Panes.ContainsKey(id.Guid) Then Throw New ArgumentException("A pane with this id is already registered.")
             Dim data As New DockablePaneProviderData()
             provider.SetupDockablePane(data)
-            session.Panes.Add(id.Guid, New DockablePane(id, title, data.VisibleByDefault))
+            session.Panes.Add(id.Guid, New DockablePane(id, title, data))
         End Sub
 
         ''' <summary>Found by GUID value; throws when the pane is unknown.</summary>

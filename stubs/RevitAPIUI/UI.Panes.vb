@@ -56,13 +56,22 @@ Namespace Autodesk.Revit.UI
     ''' <summary>A registered pane; shown at first when its provider set VisibleByDefault.</summary>
     Public Class DockablePane
         Private shown As Boolean
-        Friend Sub New(id As DockablePaneId, title As String, shown As Boolean)
+        Private ReadOnly data As DockablePaneProviderData
+        Friend Sub New(id As DockablePaneId, title As String, data As DockablePaneProviderData)
             Me.Id = id
             Me.Title = title
-            Me.shown = shown
+            Me.data = data
+            shown = data.VisibleByDefault
         End Sub
         Public ReadOnly Property Id As DockablePaneId
         Public ReadOnly Property Title As String
+        ''' <summary>Host side: the element its provider set, for the host to show. Read through to
+        ''' the provider data, so that a pane registered without WPF loads no WPF type.</summary>
+        Public ReadOnly Property FrameworkElement As System.Windows.FrameworkElement
+            Get
+                Return data.FrameworkElement
+            End Get
+        End Property
         Public Function IsShown() As Boolean
             Return shown
         End Function
