@@ -176,6 +176,8 @@ Partial Public Class ExtApp
 
             If res.Show() = TaskDialogResult.Yes Then
                 SharedCode.ManRefresh = True
+                Dim orphanTrans As New Transaction(doc, "Orphan Keynotes")
+                orphanTrans.Start()
                 ' This repeats the first loop's filter, so only the values shown in the message
                 ' are overwritten.
                 For Each fsid As ElementId In fam.GetFamilySymbolIds
@@ -190,6 +192,7 @@ Partial Public Class ExtApp
                     param.Set("Orphaned")
 
                 Next
+                orphanTrans.Commit()
                 SharedCode.ManRefresh = False
             End If
 

@@ -931,6 +931,7 @@ canceledit:
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
+                                    superTrans.RollBack()
                                 End If
                             Catch ex As Exception
                                 superTrans.RollBack()
@@ -943,6 +944,7 @@ canceledit:
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
+                                    superTrans.RollBack()
                                 End If
                             Catch ex As Exception
                                 superTrans.RollBack()
@@ -955,6 +957,7 @@ canceledit:
                                     superTrans.Commit()
                                 Else
                                     isOphan = True
+                                    superTrans.RollBack()
                                 End If
                             Catch ex As Exception
                                 superTrans.RollBack()

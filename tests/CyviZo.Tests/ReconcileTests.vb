@@ -1,0 +1,36 @@
+Imports Autodesk.Revit.DB
+Imports CyviZo
+Imports Xunit
+
+''' <summary>Job 36: reconcile brings linked elements in line with the current spec.</summary>
+Public Class ReconcileTests
+    Inherits HostedTest
+
+    <Fact>
+    Public Sub Reconcile_Renumbers_MarksRemovedAndDuplicateWS_KeepsOrphaned()
+        Dim doc = SpecProject("Reconcile")
+        Dim keynoteParams = {BuiltInParameter.ALL_MODEL_KEYNOTE, BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE, BuiltInParameter.SPECIFICATION_ID_ELEM_INST}
+        Dim make = Function(name As String, value As String, clause As String) As ElementType
+                       Dim el = Keyed(doc, New ElementType(name), value, keynoteParams)
+                       Link(el, "ws", clause, If(value = "Orphaned", "3411 1.1", value))
+                       Return el
+                   End Function
+        Dim orphaned = make("orphaned", "Orphaned", "gone")
+        Dim renumbered = make("renumbered", "4611 2.1", "c3")
+        Dim gone = make("gone", "9999 1.1", "gone")
+        Dim withdrawn = make("withdrawn", "3411 3.2", "c2")
+        Dim duplicate = make("duplicate", "3411 9.1", "c4")
+
+        SharedCode.reconcileElements(doc)
+
+        Dim values = Function(el As Element) String.Join(",", keynoteParams.Select(Function(b) Param(el, b)))
+        Assert.Equal("4611 3.1,4611 3.1,4611 3.1", values(renumbered))
+        Assert.Equal("4611|c3|4611 3.1|Plasterboard", LinkOf(renumbered))
+        Assert.Equal("Removed,Removed,Removed", values(gone))
+        Assert.Equal("ws|gone|Removed|", LinkOf(gone))
+        Assert.Equal("Removed,Removed,Removed", values(withdrawn))
+        Assert.Equal("Duplicate WS,Duplicate WS,Duplicate WS", values(duplicate))
+        Assert.Equal("Orphaned,Orphaned,Orphaned", values(orphaned))
+        Assert.Equal("ws|gone|3411 1.1|text", LinkOf(orphaned))
+    End Sub
+End Class

@@ -1,0 +1,24 @@
+Imports Autodesk.Revit.DB
+Imports CyviZo
+Imports Xunit
+
+''' <summary>Job 37: the parameter updater OnStartup registers records each keynoted element's clause link.</summary>
+Public Class UpdaterTests
+    Inherits HostedTest
+
+    <Fact>
+    Public Sub KeynotedElementModified_RecordsItsClause_OrCustom_NotWhileManRefresh()
+        Dim doc = SpecProject("Modified")
+        Dim ids = {"4611 3.1", "9999 1.1", "4611 3.1"}.Select(Function(v) Keyed(doc, New ElementType("type " & v), v, BuiltInParameter.KEYNOTE_PARAM, BuiltInParameter.SPECIFICATION_ID_ELEM_INST)).ToList()
+
+        SharedCode.ManRefresh = False
+        UpdaterRegistry.RunUpdaters(New UpdaterData(doc, Nothing, {ids(0).Id, ids(1).Id}))
+        SharedCode.ManRefresh = True
+        UpdaterRegistry.RunUpdaters(New UpdaterData(doc, Nothing, {ids(2).Id}))
+        SharedCode.ManRefresh = False
+
+        Assert.Equal("4611|c3|4611 3.1|Plasterboard", LinkOf(ids(0)))
+        Assert.Equal("custom|||", LinkOf(ids(1)))
+        Assert.Null(LinkOf(ids(2)))
+    End Sub
+End Class
