@@ -1,6 +1,7 @@
 ' Stand-in for Syncfusion's SfTreeView (WPF): only the members that CyviZo uses. Built on the WPF
 ' TreeView: the items of ItemsSource are shown with their children (property ChildPropertyName) at
-' every depth, and Nodes mirrors them as TreeViewNode objects whose IsExpanded the view follows.
+' every depth, and Nodes mirrors them as TreeViewNode objects whose IsExpanded the view follows
+' (and, with IsExpandedPropertyName, the items' own property of that name).
 Imports System.Collections
 Imports System.ComponentModel
 Imports System.Windows
@@ -27,6 +28,7 @@ Namespace Syncfusion.UI.Xaml.TreeView
         Inherits System.Windows.Controls.TreeView
 
         Private _childPropertyName As String
+        Private _isExpandedPropertyName As String
         Private _dragStart As Point
         Private _dragNode As TreeViewNode
 
@@ -39,6 +41,18 @@ Namespace Syncfusion.UI.Xaml.TreeView
             End Get
             Set(value As String)
                 _childPropertyName = value
+                Refill()
+            End Set
+        End Property
+
+        ''' <summary>Name of the property of each item that its node's IsExpanded is kept equal to,
+        ''' both ways.</summary>
+        Public Property IsExpandedPropertyName As String
+            Get
+                Return _isExpandedPropertyName
+            End Get
+            Set(value As String)
+                _isExpandedPropertyName = value
                 Refill()
             End Set
         End Property
@@ -85,7 +99,6 @@ Namespace Syncfusion.UI.Xaml.TreeView
         Public Event ItemDragStarted As EventHandler(Of TreeViewItemDragStartedEventArgs)
         Public Event ItemDropped As EventHandler(Of TreeViewItemDroppedEventArgs)
         Public Event QueryNodeSize As EventHandler(Of QueryNodeSizeEventArgs)
-        Public Event NodeRemoving As EventHandler(Of NodeRemovingEventArgs)
 
         ''' <summary>Expands every node at every depth.</summary>
         Public Sub ExpandAll()
@@ -100,7 +113,7 @@ Namespace Syncfusion.UI.Xaml.TreeView
         End Sub
 
         Private Sub Refill()
-            Nodes.Fill(ItemsSource, _childPropertyName, Sub(n) RaiseEvent NodeRemoving(Me, New NodeRemovingEventArgs(n)))
+            Nodes.Fill(ItemsSource, _childPropertyName, _isExpandedPropertyName)
         End Sub
 
         Protected Overrides Sub OnItemsSourceChanged(oldValue As IEnumerable, newValue As IEnumerable)
@@ -346,17 +359,6 @@ Namespace Syncfusion.UI.Xaml.TreeView
         Public Function GetAutoFitNodeHeight() As Double
             Return Double.NaN
         End Function
-    End Class
-
-    ''' <summary>Raised for a node about to leave the tree because its item left ItemsSource.</summary>
-    Public Class NodeRemovingEventArgs
-        Inherits EventArgs
-
-        Friend Sub New(node As TreeViewNode)
-            Me.Node = node
-        End Sub
-
-        Public ReadOnly Property Node As TreeViewNode
     End Class
 
 End Namespace

@@ -15,6 +15,7 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
         Implements INotifyPropertyChanged
 
         Private _isExpanded As Boolean
+        Private _expandedProperty As Reflection.PropertyInfo
 
         Public Sub New()
             ChildNodes = New TreeViewNodeCollection(Me)
@@ -36,9 +37,27 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
             Set(value As Boolean)
                 If _isExpanded = value Then Return
                 _isExpanded = value
+                If _expandedProperty IsNot Nothing AndAlso _expandedProperty.CanWrite Then _expandedProperty.SetValue(Content, value)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsExpanded)))
             End Set
         End Property
+
+        ''' <summary>
+        ''' Keeps IsExpanded and Content's property propertyName equal: takes its value now, follows
+        ''' its changes when Content notifies them, and writes IsExpanded back to it. Nothing unties them.
+        ''' </summary>
+        Friend Sub TieExpanded(propertyName As String)
+            If TypeOf Content Is INotifyPropertyChanged Then RemoveHandler CType(Content, INotifyPropertyChanged).PropertyChanged, AddressOf ContentChanged
+            Dim prop = If(String.IsNullOrEmpty(propertyName) OrElse Content Is Nothing, Nothing, Content.GetType().GetProperty(propertyName))
+            _expandedProperty = If(prop?.PropertyType Is GetType(Boolean), prop, Nothing)
+            If _expandedProperty Is Nothing Then Return
+            If TypeOf Content Is INotifyPropertyChanged Then AddHandler CType(Content, INotifyPropertyChanged).PropertyChanged, AddressOf ContentChanged
+            IsExpanded = CBool(_expandedProperty.GetValue(Content))
+        End Sub
+
+        Private Sub ContentChanged(sender As Object, e As PropertyChangedEventArgs)
+            If e.PropertyName = _expandedProperty?.Name Then IsExpanded = CBool(_expandedProperty.GetValue(Content))
+        End Sub
 
         Friend Sub SetParent(parent As TreeViewNode)
             _ParentNode = parent
@@ -67,7 +86,7 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
         Private ReadOnly _owner As TreeViewNode
         Private _source As IEnumerable
         Private _childPropertyName As String
-        Private _removing As Action(Of TreeViewNode)
+        Private _isExpandedPropertyName As String
 
         Public Sub New()
         End Sub
@@ -89,22 +108,22 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
         ''' <summary>
         ''' Makes this collection hold one node per item of source, in order, and each node's
         ''' ChildNodes one per item of the item's property childPropertyName, at every depth. A
-        ''' node whose Content is still in the source is kept as it is (with its IsExpanded);
-        ''' removing is called for each node that is dropped. Source collections that notify
+        ''' node whose Content is still in the source is kept as it is; each node's IsExpanded is
+        ''' tied to its Content's property isExpandedPropertyName. Source collections that notify
         ''' changes are followed until the next Fill.
         ''' </summary>
-        Friend Sub Fill(source As IEnumerable, childPropertyName As String, removing As Action(Of TreeViewNode))
+        Friend Sub Fill(source As IEnumerable, childPropertyName As String, isExpandedPropertyName As String)
             If _source IsNot source Then
                 If TypeOf _source Is INotifyCollectionChanged Then RemoveHandler CType(_source, INotifyCollectionChanged).CollectionChanged, AddressOf SourceChanged
                 If TypeOf source Is INotifyCollectionChanged Then AddHandler CType(source, INotifyCollectionChanged).CollectionChanged, AddressOf SourceChanged
             End If
             _source = source
             _childPropertyName = childPropertyName
-            _removing = removing
+            _isExpandedPropertyName = isExpandedPropertyName
             Dim items = If(source Is Nothing, New List(Of Object), source.Cast(Of Object)().ToList())
             For Each n In Me.Where(Function(x) Not items.Any(Function(i) i Is x.Content)).ToList()
-                removing?.Invoke(n)
                 Remove(n)
+                n.TieExpanded(Nothing)
                 n.ChildNodes.Fill(Nothing, Nothing, Nothing)
             Next
             For i = 0 To items.Count - 1
@@ -118,8 +137,9 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
                     node = Me(at)
                     If at <> i Then Move(at, i)
                 End If
+                node.TieExpanded(isExpandedPropertyName)
                 Dim prop = If(String.IsNullOrEmpty(childPropertyName) OrElse item Is Nothing, Nothing, item.GetType().GetProperty(childPropertyName))
-                node.ChildNodes.Fill(TryCast(prop?.GetValue(item), IEnumerable), childPropertyName, removing)
+                node.ChildNodes.Fill(TryCast(prop?.GetValue(item), IEnumerable), childPropertyName, isExpandedPropertyName)
             Next
         End Sub
 
@@ -131,7 +151,7 @@ Namespace Syncfusion.UI.Xaml.TreeView.Engine
         End Function
 
         Private Sub SourceChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
-            Fill(_source, _childPropertyName, _removing)
+            Fill(_source, _childPropertyName, _isExpandedPropertyName)
         End Sub
     End Class
 
