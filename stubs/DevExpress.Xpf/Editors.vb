@@ -4,7 +4,8 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
-Imports Microsoft.Xaml.Behaviors
+Imports System.Windows.Media.Animation
+Imports DevExpress.Mvvm.UI.Interactivity
 
 Namespace DevExpress.Xpf.Editors
 
@@ -59,7 +60,6 @@ Namespace DevExpress.Xpf.Editors
 
         ' Accepted from XAML and kept: this stand-in draws the plain ComboBox look.
         Public Property StyleSettings As Object
-        Public Property PopupContentTemplate As ControlTemplate
 
         Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
             MyBase.OnSelectionChanged(e)
@@ -186,8 +186,8 @@ Namespace DevExpress.Xpf.Editors
     End Class
 
     ''' <summary>
-    ''' Turns the text of the editor it is attached to (a ComboBoxEdit, made editable, or a
-    ''' TokenEditor) into tokens split at Delimiters. A token counts once a delimiter follows it,
+    ''' Turns the text of the editor it is attached to (a ComboBoxEdit, made editable) into
+    ''' tokens split at Delimiters. A token counts once a delimiter follows it,
     ''' or on Enter or when the editor loses focus. TokensChanged is raised with the tokens added
     ''' and removed; a ComboBoxEdit's EditValue becomes the token list.
     ''' </summary>
@@ -237,7 +237,7 @@ Namespace DevExpress.Xpf.Editors
         End Sub
 
         Private Sub Update(final As Boolean)
-            Dim text = If(TypeOf Host Is ComboBox, CType(Host, ComboBox).Text, TryCast(Host, TextBox)?.Text)
+            Dim text = TryCast(Host, ComboBox)?.Text
             Dim parts = If(text, "").Split(If(String.IsNullOrEmpty(Delimiters), ",", Delimiters).ToCharArray())
             Dim tokens = parts.Take(If(final, parts.Length, parts.Length - 1)).Select(Function(p) p.Trim()).Where(Function(p) p <> "").Distinct().ToList()
             Dim added = tokens.Except(_tokens).Cast(Of Object)().ToList()
@@ -255,37 +255,35 @@ Namespace DevExpress.Xpf.Editors
 
 End Namespace
 
-Namespace DevExpress.Xpf.Editors.Internal
-
-    Public Enum InputHistoryMode
-        None
-        AddOnLostFocus
-    End Enum
+Namespace DevExpress.Mvvm.UI.Interactivity
 
     ''' <summary>
-    ''' A box where tokens are typed; a TokenEditorBehavior in Interaction.Behaviors makes the
-    ''' tokens. AllowEditing False makes it read-only; the other options are accepted and kept.
+    ''' A piece of behaviour that is attached to one element (its AssociatedObject).
     ''' </summary>
-    Public Class TokenEditor
-        Inherits TextBox
+    Public MustInherit Class Behavior
+        Inherits Animatable
 
-        Public Property AllowEditing As Boolean
-            Get
-                Return Not IsReadOnly
-            End Get
-            Set(value As Boolean)
-                IsReadOnly = Not value
-            End Set
-        End Property
+        Public ReadOnly Property AssociatedObject As DependencyObject
 
-        Public Property AllowItemFiltering As Boolean
-        Public Property AllowTokenize As Boolean = True
-        Public Property AllowTokenSplitting As Boolean
-        Public Property InputHistoryMode As InputHistoryMode
-        Public Property ShowInputHistory As Boolean
-        Public Property IsClearButtonVisible As Boolean
-        Public Property MaxVisibleLineCount As Integer
-        Public Property AllowScrollBarInLines As Boolean
+        ''' <summary>Attaches the behaviour to an element, detaching it first from any other.</summary>
+        Public Sub Attach(obj As DependencyObject)
+            If obj Is AssociatedObject Then Return
+            If AssociatedObject IsNot Nothing Then Detach()
+            _AssociatedObject = obj
+            If obj IsNot Nothing Then OnAttached()
+        End Sub
+
+        Public Sub Detach()
+            If AssociatedObject Is Nothing Then Return
+            OnDetaching()
+            _AssociatedObject = Nothing
+        End Sub
+
+        Protected Overridable Sub OnAttached()
+        End Sub
+
+        Protected Overridable Sub OnDetaching()
+        End Sub
     End Class
 
 End Namespace

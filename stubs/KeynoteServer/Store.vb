@@ -42,6 +42,9 @@ Public Module Store
             Normalize(spec)
             Specs(S(spec("specification")("specGUID"))) = spec
             SpecFiles(spec) = f
+            ' After a restart, stamps go on from the latest one stored.
+            Dim stored = DateTimeOffset.Parse(S(spec("specification")("dateUpdated")), CultureInfo.InvariantCulture).UtcDateTime
+            If stored > LastStamp Then LastStamp = stored
         Next
     End Sub
 
@@ -98,8 +101,10 @@ Public Module Store
         Return n?.ToString()
     End Function
 
+    ''' <summary>A UTC time written as this machine's local time with its offset, which the add-in's
+    ''' JSON parsers read as a local time.</summary>
     Public Function Iso(t As Date) As String
-        Return t.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture)
+        Return t.ToLocalTime().ToString("yyyy-MM-dd'T'HH:mm:sszzz", CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>Now in whole seconds, always later than the last stamp handed out, so dateUpdated only moves forward.</summary>

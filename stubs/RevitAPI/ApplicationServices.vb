@@ -38,9 +38,6 @@ Namespace Autodesk.Revit.ApplicationServices
         Public Sub RaiseDocumentOpened(doc As Document)
             RaiseEvent DocumentOpened(Me, New DocumentOpenedEventArgs(doc))
         End Sub
-        Public Sub RaiseDocumentClosing(doc As Document)
-            RaiseEvent DocumentClosing(Me, New DocumentClosingEventArgs(doc))
-        End Sub
         ''' <summary>Raised with this Application as the sender, as Revit does.</summary>
         Public Sub RaiseApplicationInitialized()
             RaiseEvent ApplicationInitialized(Me, New ApplicationInitializedEventArgs())

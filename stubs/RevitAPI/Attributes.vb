@@ -15,9 +15,7 @@ Namespace Autodesk.Revit.Attributes
     Public Class TransactionAttribute
         Inherits Attribute
         Public Sub New(mode As TransactionMode)
-            Me.Mode = mode
         End Sub
-        Public ReadOnly Property Mode As TransactionMode
     End Class
 
     <AttributeUsage(AttributeTargets.Class)>

@@ -12,16 +12,14 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Private Shared ReadOnly registered As New Dictionary(Of Guid, Schema)
         Private ReadOnly fields As New Dictionary(Of String, Field)
 
-        Friend Sub New(guid As Guid, name As String, fieldNames As IEnumerable(Of String))
+        Friend Sub New(guid As Guid, fieldNames As IEnumerable(Of String))
             Me.GUID = guid
-            SchemaName = name
             For Each n In fieldNames
                 fields.Add(n, New Field(n, Me))
             Next
         End Sub
 
         Public ReadOnly Property GUID As Guid
-        Public ReadOnly Property SchemaName As String
 
         ''' <summary>The schema registered by SchemaBuilder.Finish, or Nothing.</summary>
         Public Shared Function Lookup(guid As Guid) As Schema
@@ -62,7 +60,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
 
     Public Class SchemaBuilder
         Private ReadOnly guid As Guid
-        Private name As String
         Private ReadOnly fieldNames As New List(Of String)
 
         Public Sub New(guid As Guid)
@@ -79,7 +76,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             Return Me
         End Function
         Public Function SetSchemaName(schemaName As String) As SchemaBuilder
-            name = schemaName
             Return Me
         End Function
 
@@ -91,7 +87,7 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
 
         ''' <summary>Registers the schema for the session; the same GUID again gives the schema already registered.</summary>
         Public Function Finish() As Schema
-            Return Schema.Register(New Schema(guid, name, fieldNames))
+            Return Schema.Register(New Schema(guid, fieldNames))
         End Function
     End Class
 

@@ -105,7 +105,6 @@ Namespace Autodesk.Revit.DB
         Private ReadOnly serverId As Guid
         Private ReadOnly matchOptions As ExternalResourceMatchOptions
         Private ReadOnly resources As New List(Of ExternalResourceReference)
-        Private ReadOnly folders As New List(Of String)
 
         Public Sub New(document As Document, serverId As Guid, folderPath As String, matchOptions As ExternalResourceMatchOptions)
             Me.serverId = serverId
@@ -128,16 +127,8 @@ Namespace Autodesk.Revit.DB
             resources.Add(ref)
         End Sub
 
-        Public Sub AddFolder(folderName As String)
-            folders.Add(folderName)
-        End Sub
-
         Public Function GetResources() As IList(Of ExternalResourceReference)
             Return New List(Of ExternalResourceReference)(resources)
-        End Function
-
-        Public Function GetFolders() As IList(Of String)
-            Return New List(Of String)(folders)
         End Function
     End Class
 

@@ -23,10 +23,6 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Name As String
 
-        Public Function GetStatus() As TransactionStatus
-            Return status
-        End Function
-
         ''' <summary>Throws when this or another transaction of the document is already open.</summary>
         Public Function Start() As TransactionStatus
             If status = TransactionStatus.Started Then Throw New InvalidOperationException("The transaction has already been started.")

@@ -1,5 +1,5 @@
 ' Stand-in for Revit (Autodesk.Revit.UI applications and documents): only the members that CyviZo
-' calls, plus the host's side on UIControlledApplication (Idle, ActivateView, Raise..., ExecuteCommand).
+' calls, plus the host's side on UIControlledApplication (Idle, RaiseDialogBoxShowing, ExecuteCommand).
 ' UI state (events, panes, bindings, ribbon) belongs to the session's Application, so every
 ' UIApplication made from it shares it.
 Imports System.Runtime.CompilerServices
@@ -114,13 +114,6 @@ Namespace Autodesk.Revit.UI
             Return New List(Of RibbonPanel)(session.Tabs(tabName))
         End Function
 
-        ''' <summary>Host side: commands posted with PostCommand and not yet run by Idle.</summary>
-        Public ReadOnly Property PostedCommands As IList(Of RevitCommandId)
-            Get
-                Return session.Posted.AsReadOnly()
-            End Get
-        End Property
-
         ''' <summary>Host side: Revit goes idle. Runs the raised external events (handler.Execute),
         ''' then the posted commands (ExecuteCommand), then raises Idling.</summary>
         Public Sub Idle()
@@ -141,7 +134,7 @@ Namespace Autodesk.Revit.UI
         Public Function ExecuteCommand(commandId As RevitCommandId) As Boolean
             Dim b As AddInCommandBinding = Nothing
             If Not session.Bindings.TryGetValue(commandId.Name, b) Then Return True
-            Dim args As New BeforeExecutedEventArgs(app.ActiveDocument, commandId)
+            Dim args As New BeforeExecutedEventArgs(app.ActiveDocument)
             b.OnBeforeExecuted(New UIApplication(app), args)
             Return Not args.Cancel
         End Function
@@ -153,20 +146,6 @@ Namespace Autodesk.Revit.UI
             session.DialogBoxShowing?.Invoke(New UIApplication(app), args)
             Return args.Result
         End Function
-
-        ''' <summary>Host side: the user activates a view; its document becomes the active one.</summary>
-        Public Sub ActivateView(view As View)
-            Dim previous = app.ActiveDocument?.ActiveView
-            app.ActiveDocument = view.Document
-            view.Document.ActiveView = view
-            session.ViewActivated?.Invoke(New UIApplication(app), New ViewActivatedEventArgs(previous, view))
-        End Sub
-
-        ''' <summary>Host side: the user switches Revit's theme.</summary>
-        Public Sub RaiseThemeChanged(theme As UITheme)
-            UIThemeManager.CurrentTheme = theme
-            session.ThemeChanged?.Invoke(New UIApplication(app), New ThemeChangedEventArgs())
-        End Sub
     End Class
 
     Public Class UIApplication

@@ -19,12 +19,10 @@ Namespace Autodesk.Revit.UI.Events
 
     Public Class BeforeExecutedEventArgs
         Inherits EventArgs
-        Public Sub New(activeDocument As Document, commandId As RevitCommandId)
+        Public Sub New(activeDocument As Document)
             Me.ActiveDocument = activeDocument
-            Me.CommandId = commandId
         End Sub
         Public ReadOnly Property ActiveDocument As Document
-        Public ReadOnly Property CommandId As RevitCommandId
         ''' <summary>True stops the command.</summary>
         Public Property Cancel As Boolean
     End Class

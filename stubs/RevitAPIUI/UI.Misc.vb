@@ -1,5 +1,5 @@
 ' Stand-in for Revit (Autodesk.Revit.UI external events, commands, task dialogs, theme): only the
-' members that CyviZo calls, plus the host's side (TaskDialog.NextResult/LastShown, settable theme).
+' members that CyviZo calls, plus the host's side (TaskDialog.NextResult/LastShown).
 Imports Autodesk.Revit.UI.Events
 
 Namespace Autodesk.Revit.UI
@@ -24,14 +24,6 @@ Namespace Autodesk.Revit.UI
             If handler Is Nothing Then Throw New ArgumentNullException(NameOf(handler))
             Return New ExternalEvent(handler)
         End Function
-
-        Public ReadOnly Property IsPending As Boolean
-            Get
-                SyncLock pending
-                    Return pending.Contains(Me)
-                End SyncLock
-            End Get
-        End Property
 
         Public Function Raise() As ExternalEventRequest
             SyncLock pending
@@ -104,8 +96,7 @@ Namespace Autodesk.Revit.UI
     Public NotInheritable Class UIThemeManager
         Private Sub New()
         End Sub
-        ''' <summary>Settable by the host (UIControlledApplication.RaiseThemeChanged sets it).</summary>
-        Public Shared Property CurrentTheme As UITheme = UITheme.Light
+        Public Shared ReadOnly Property CurrentTheme As UITheme = UITheme.Light
     End Class
 
     Public Enum TaskDialogIcon
@@ -152,15 +143,14 @@ Namespace Autodesk.Revit.UI
         Public Property MainContent As String
         Public Property CommonButtons As TaskDialogCommonButtons
         Public Property DefaultButton As TaskDialogResult
-        Public Property VerificationText As String
 
         ''' <summary>Host side: the answer of the next Show (then reset to None).</summary>
         Public Shared Property NextResult As TaskDialogResult
         ''' <summary>Host side: the last dialog shown.</summary>
         Public Shared Property LastShown As TaskDialog
 
+        ''' <summary>Accepted; this stand-in shows no "do not show again" box.</summary>
         Public Sub EnableDoNotShowAgain(dialogId As String, enable As Boolean, text As String)
-            If enable Then VerificationText = text
         End Sub
 
         Public Function Show() As TaskDialogResult

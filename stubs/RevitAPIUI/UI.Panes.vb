@@ -124,7 +124,6 @@ Namespace Autodesk.Revit.UI
         Public ReadOnly Property Name As String
         Public Property ItemText As String
         Public Property ToolTip As String
-        Public Property Enabled As Boolean = True
     End Class
 
     Public Class RibbonButton
