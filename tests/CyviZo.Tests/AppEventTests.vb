@@ -95,4 +95,17 @@ Public Class AppEventTests
         Assert.True(service.IsRegisteredServerId(ServerId))
         Assert.Equal(ExternalResourceLoadStatus.Success, reload())
     End Sub
+
+    ''' <summary>Job 15: the add-in's server replaces whatever holds its id, at the idle after the raise.</summary>
+    <Fact>
+    Public Sub LoadMKServerEvent_PutsTheAddInsServerBack_AtTheNextIdle()
+        Dim service = ExternalServiceRegistry.GetService(ExternalServices.BuiltInExternalServices.ExternalResourceService)
+        service.RemoveServer(ServerId)
+        service.AddServer(New ExtKNServer())
+
+        ExternalEvent.Create(New ExtEvent_LoadMKServer()).Raise()
+        Assert.NotSame(SharedCode.mkServer, service.GetServer(ServerId))
+        UiApp.Idle()
+        Assert.Same(SharedCode.mkServer, service.GetServer(ServerId))
+    End Sub
 End Class

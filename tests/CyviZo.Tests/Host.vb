@@ -21,6 +21,9 @@ Public Module Host
     Public App As Application
     Public UiApp As UIControlledApplication
     Public Started As Result
+    ''' <summary>The keynote server registered under ServerId right after OnStartup.</summary>
+    Public ServerAtStart As IExternalServer
+    Public Const ApiServerText As String = "http://localhost:5099"
     Public Const SpecGuid As String = "5bec0000-0000-4000-8000-00000000test"
     Public ReadOnly ServerId As New Guid("c0de18ec-d48b-4db5-9403-c3362db09fe9")
 
@@ -49,9 +52,17 @@ Public Module Host
             Environment.SetEnvironmentVariable(v, dir)
         Next
         Directory.CreateDirectory(CacheDir)
+        ' For start-up to find: an address file, and journals from eight and from seven days ago.
+        Directory.CreateDirectory(Path.GetDirectoryName(ApiServerFile()))
+        File.WriteAllText(ApiServerFile(), ApiServerText)
+        Directory.CreateDirectory(JournalDir())
+        For Each daysAgo In {8, 7}
+            File.WriteAllText(OldJournal(daysAgo), "")
+        Next
         App = New Application("Tester")
         UiApp = New UIControlledApplication(App)
         Started = New ExtApp().OnStartup(UiApp)
+        ServerAtStart = ExternalServiceRegistry.GetService(ExternalServices.BuiltInExternalServices.ExternalResourceService).GetServer(ServerId)
         SharedCode.SharedUIApplication = New UIApplication(App)
         SharedCode.createPDataSchema()
         SharedCode.createDataSchema()
@@ -60,6 +71,20 @@ Public Module Host
     ''' <summary>The cache folder as the add-in spells it.</summary>
     Public Function CacheDir() As String
         Return Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Dortedex\MK3\Cache\"
+    End Function
+
+    ''' <summary>APIServer.txt as the add-in spells it.</summary>
+    Public Function ApiServerFile() As String
+        Return Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\MasterKey\APIServer.txt"
+    End Function
+
+    ''' <summary>The folder start-up clears old journals from, as the add-in spells it.</summary>
+    Public Function JournalDir() As String
+        Return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\MasterKey\Journals"
+    End Function
+
+    Public Function OldJournal(daysAgo As Integer) As String
+        Return Path.Combine(JournalDir(), "Journal_" & (DateTime.Today.DayOfYear - daysAgo) & ".txt")
     End Function
 
     Public Sub InTransaction(doc As Document, work As Action)

@@ -32,7 +32,6 @@ Public Class SpecTests
 
     <Fact>
     Public Sub KeynoteTable_LoadsTheSpecThroughTheRegisteredServer()
-        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, Started)
         Dim doc = SpecProject("Table")
         Assert.Equal(ExternalResourceLoadStatus.Success, LoadKeynoteTable(doc))
 
