@@ -47,8 +47,6 @@ Namespace Autodesk.Revit.UI
         End Function
         Friend Idling As EventHandler(Of IdlingEventArgs)
         Friend DialogBoxShowing As EventHandler(Of DialogBoxShowingEventArgs)
-        Friend ViewActivated As EventHandler(Of ViewActivatedEventArgs)
-        Friend ThemeChanged As EventHandler(Of ThemeChangedEventArgs)
         Friend ReadOnly Panes As New Dictionary(Of Guid, DockablePane)
         Friend ReadOnly Bindings As New Dictionary(Of String, AddInCommandBinding)
         Friend ReadOnly Posted As New List(Of RevitCommandId)
@@ -193,16 +191,9 @@ Namespace Autodesk.Revit.UI
             session.Posted.Add(commandId)
         End Sub
 
-        Public Custom Event ViewActivated As EventHandler(Of ViewActivatedEventArgs)
-            AddHandler(value As EventHandler(Of ViewActivatedEventArgs))
-                session.ViewActivated = CType([Delegate].Combine(session.ViewActivated, value), EventHandler(Of ViewActivatedEventArgs))
-            End AddHandler
-            RemoveHandler(value As EventHandler(Of ViewActivatedEventArgs))
-                session.ViewActivated = CType([Delegate].Remove(session.ViewActivated, value), EventHandler(Of ViewActivatedEventArgs))
-            End RemoveHandler
-            RaiseEvent(sender As Object, e As ViewActivatedEventArgs)
-            End RaiseEvent
-        End Event
+        ' Subscribed to by the palette; this stand-in's host never raises them.
+        Public Event ViewActivated As EventHandler(Of ViewActivatedEventArgs)
+        Public Event ThemeChanged As EventHandler(Of ThemeChangedEventArgs)
 
         Public Custom Event Idling As EventHandler(Of IdlingEventArgs)
             AddHandler(value As EventHandler(Of IdlingEventArgs))
@@ -212,17 +203,6 @@ Namespace Autodesk.Revit.UI
                 session.Idling = CType([Delegate].Remove(session.Idling, value), EventHandler(Of IdlingEventArgs))
             End RemoveHandler
             RaiseEvent(sender As Object, e As IdlingEventArgs)
-            End RaiseEvent
-        End Event
-
-        Public Custom Event ThemeChanged As EventHandler(Of ThemeChangedEventArgs)
-            AddHandler(value As EventHandler(Of ThemeChangedEventArgs))
-                session.ThemeChanged = CType([Delegate].Combine(session.ThemeChanged, value), EventHandler(Of ThemeChangedEventArgs))
-            End AddHandler
-            RemoveHandler(value As EventHandler(Of ThemeChangedEventArgs))
-                session.ThemeChanged = CType([Delegate].Remove(session.ThemeChanged, value), EventHandler(Of ThemeChangedEventArgs))
-            End RemoveHandler
-            RaiseEvent(sender As Object, e As ThemeChangedEventArgs)
             End RaiseEvent
         End Event
     End Class
