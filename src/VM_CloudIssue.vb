@@ -374,7 +374,16 @@ Public Class VM_CloudIssue
             ' Each call builds its own client, so the session header is attached for this
             ' request only.
             client.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-            Dim response As HttpResponseMessage = Await client.PostAsJsonAsync(mkAPIAddress + "/mk3/spec-snapshot", data)
+            Dim response As HttpResponseMessage
+            Try
+                response = Await client.PostAsJsonAsync(mkAPIAddress + "/mk3/spec-snapshot", data)
+            Catch ex As Exception
+                ' A network failure or timeout is a failure like the others below.
+                Logger(ex.Message)
+                StatusTxt = "Error: " + ex.Message
+                PBarVisibility = False
+                Return False
+            End Try
             If response.IsSuccessStatusCode Then
                 Dim resData As SpecSnapshotResponse = Await response.Content.ReadFromJsonAsync(Of SpecSnapshotResponse)()
                 If resData IsNot Nothing Then
