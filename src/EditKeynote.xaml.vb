@@ -65,7 +65,8 @@ Public Class EditKeynote
     End Function
     Private Sub KeynoteNote_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
         RemoveHandler KeynoteNote.TextChanged, AddressOf KeynoteNote_TextChanged
-        If KeynoteNote.Text <> "" And txtKeynoteNo.Text <> "" Then
+        ' A keynote number shown as in error keeps OK off.
+        If KeynoteNote.Text <> "" And txtKeynoteNo.Text <> "" And lblError.Visibility <> System.Windows.Visibility.Visible Then
             btnOK.IsEnabled = True
         End If
         Dim selectionStartPos As Integer = KeynoteNote.SelectionStart
@@ -102,7 +103,7 @@ Public Class EditKeynote
     End Function
     Private Sub KeynoteNo_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
         RemoveHandler txtKeynoteNo.TextChanged, AddressOf KeynoteNo_TextChanged
-        If Not IsAlphaNumeric(txtKeynoteNo.Text) Then
+        If txtKeynoteNo.Text = "" OrElse Not IsAlphaNumeric(txtKeynoteNo.Text) Then
             lblError.Content = ("Keynote number must")
             lblError2.Content = ("be alphanumeric")
             lblError.Visibility = System.Windows.Visibility.Visible
