@@ -11,6 +11,7 @@ Imports MasterKey2022
 Public Class Frm_CloudIssue
     Private _VM As VM_CloudIssue
     Dim cloudIssueSucess As Boolean = False
+    Dim pdfFailed As Boolean = False
     Sub New()
 
         ' This call is required by the designer.
@@ -25,7 +26,7 @@ Public Class Frm_CloudIssue
 
     Public Function run() As Boolean
         Me.ShowDialog()
-        ' Stays False when the dialog is cancelled or closed without finishing.
+        ' Stays False when the dialog is cancelled or closed without finishing, or a PDF failed.
         Return cloudIssueSucess
     End Function
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
@@ -104,6 +105,7 @@ Public Class Frm_CloudIssue
 
         Catch ex As Exception
             Logger(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString)
+            pdfFailed = True
         End Try
 
 
@@ -167,6 +169,7 @@ Public Class Frm_CloudIssue
             End Using
         Catch ex As Exception
             Logger(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString)
+            pdfFailed = True
         End Try
 
     End Sub
@@ -226,8 +229,9 @@ Public Class Frm_CloudIssue
             If IO.Directory.Exists(txtFilePath.Text) Then
                 processPDFs(txtFilePath.Text, False)
             End If
-            ' Set even if some PDFs failed, because processPDFs logs and swallows its errors.
-            cloudIssueSucess = True
+            ' processPDFs and processPDF log their errors and set pdfFailed, so a failed PDF
+            ' is not reported as a successful issue.
+            cloudIssueSucess = Not pdfFailed
             Close()
         End If
     End Sub
