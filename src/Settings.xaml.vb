@@ -126,7 +126,11 @@ Public Class Settings
 
             Return False
         Catch ex As Exception
-            ' Network, parsing or file errors all read as a failed login with no message set.
+            ' Network, parsing or file errors read as a failed login, with the error shown.
+            SharedCode.SharedVM.Mk_Credentials.Message = "Error" & vbCrLf & vbCrLf & ex.Message
+            SharedCode.SharedVM.LoggedIn = False
+            SharedCode.SharedVM.SelectedTabIndex = 0
+            _errorMsg.Text = "Error" & vbCrLf & vbCrLf & ex.Message
             Return False
         End Try
 
