@@ -159,7 +159,7 @@ Public Class MKJsonUtils
                 expandedNodes.Add(expandedNode)
                 ' Children are read only under expanded nodes, so an expanded node below a
                 ' collapsed parent is never returned.
-                Dim subNodes As JArray = node("SubNodes")
+                Dim subNodes As JArray = TryCast(node("SubNodes"), JArray)
                 If Not subNodes Is Nothing AndAlso subNodes.HasValues Then
                     expandedNodes.AddRange(FilterExpandedNodes(subNodes))
                 End If
