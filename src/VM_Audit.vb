@@ -100,10 +100,10 @@ Public Class VM_Audit
 
                 Dim EK As String = ""
                 Try
-                    ' Later reads overwrite earlier ones, so the plumbing fabrication note wins
-                    ' over the isometric note, and both win over the keynote parameter. A missing
-                    ' parameter throws here and is ignored. A null string compares equal to "" in
-                    ' VB, so such elements are skipped below.
+                    ' Later non-empty reads overwrite earlier ones, so the plumbing fabrication
+                    ' note wins over the isometric note, and both win over the keynote parameter.
+                    ' A missing parameter throws here and is ignored. A null string compares equal
+                    ' to "" in VB, so elements with no note at all are skipped below.
                     EK = oo.Parameter(BuiltInParameter.KEYNOTE_PARAM).AsValueString
 
 
@@ -117,7 +117,7 @@ Public Class VM_Audit
                     EK = oo.Parameter(BuiltInParameter.PLUMBING_ISOMETRIC_NOTE).AsValueString
 
 
-                    existingKeynote = EK
+                    If EK <> "" Then existingKeynote = EK
 
                 Catch ex As Exception
 
@@ -127,7 +127,7 @@ Public Class VM_Audit
                     EK = oo.Parameter(BuiltInParameter.PLUMBING_FAB_NOTE).AsValueString
 
 
-                    existingKeynote = EK
+                    If EK <> "" Then existingKeynote = EK
 
                 Catch ex As Exception
 
