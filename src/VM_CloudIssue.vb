@@ -333,7 +333,7 @@ Public Class VM_CloudIssue
         End If
 
         Dim accessList As List(Of AccessString) = New List(Of AccessString)()
-        For Each email As String In EmailAddresses.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+        For Each email As String In EmailAddresses.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
             Dim accessString = New AccessString() With {
                 .email = email,
                 .isSend = True
@@ -401,7 +401,7 @@ Public Class VM_CloudIssue
                         Logger("Error: " + resData.message.display.title + resData.message.display.content)
                         Logger(response.ReasonPhrase)
                         Logger(response.StatusCode.ToString())
-                        Logger(response.Content.ToString())
+                        Logger(Await response.Content.ReadAsStringAsync())
                         PBarVisibility = False
                         Return False
                     End If
@@ -409,7 +409,7 @@ Public Class VM_CloudIssue
             Else
                 Logger(response.ReasonPhrase)
                 Logger(response.StatusCode.ToString())
-                Logger(response.Content.ToString())
+                Logger(Await response.Content.ReadAsStringAsync())
                 StatusTxt = "Error: " + response.ReasonPhrase
                 PBarVisibility = False
                 Return False
