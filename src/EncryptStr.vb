@@ -35,13 +35,14 @@ Public NotInheritable Class EncryptStr
         ' Create the stream. 
         Dim ms As New MemoryStream()
         ' Create the encoder to write to the stream. 
-        Dim encStream As New CryptoStream(ms,
-            TripleDes.CreateEncryptor(),
+        Using encryptor As ICryptoTransform = TripleDes.CreateEncryptor(), encStream As New CryptoStream(ms,
+            encryptor,
             System.Security.Cryptography.CryptoStreamMode.Write)
 
-        ' Use the crypto stream to write the byte array to the stream.
-        encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
-        encStream.FlushFinalBlock()
+            ' Use the crypto stream to write the byte array to the stream.
+            encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
+            encStream.FlushFinalBlock()
+        End Using
 
         ' Convert the encrypted stream to a printable string. 
         Return Convert.ToBase64String(ms.ToArray)
@@ -54,13 +55,14 @@ Public NotInheritable Class EncryptStr
         ' Create the stream. 
         Dim ms As New System.IO.MemoryStream()
         ' Create the decoder to write to the stream. 
-        Dim decStream As New CryptoStream(ms,
-            TripleDes.CreateDecryptor(),
+        Using decryptor As ICryptoTransform = TripleDes.CreateDecryptor(), decStream As New CryptoStream(ms,
+            decryptor,
             System.Security.Cryptography.CryptoStreamMode.Write)
 
-        ' Use the crypto stream to write the byte array to the stream.
-        decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
-        decStream.FlushFinalBlock()
+            ' Use the crypto stream to write the byte array to the stream.
+            decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
+            decStream.FlushFinalBlock()
+        End Using
 
         ' Convert the plaintext stream to a string. 
         Return Encoding.Unicode.GetString(ms.ToArray)
