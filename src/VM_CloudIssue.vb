@@ -333,7 +333,7 @@ Public Class VM_CloudIssue
         End If
 
         Dim accessList As List(Of AccessString) = New List(Of AccessString)()
-        For Each email As String In EmailAddresses.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+        For Each email As String In EmailAddresses.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
             Dim accessString = New AccessString() With {
                 .email = email,
                 .isSend = True
@@ -374,7 +374,16 @@ Public Class VM_CloudIssue
             ' Each call builds its own client, so the session header is attached for this
             ' request only.
             client.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-            Dim response As HttpResponseMessage = Await client.PostAsJsonAsync(mkAPIAddress + "/mk3/spec-snapshot", data)
+            Dim response As HttpResponseMessage
+            Try
+                response = Await client.PostAsJsonAsync(mkAPIAddress + "/mk3/spec-snapshot", data)
+            Catch ex As Exception
+                ' A network failure or timeout is a failure like the others below.
+                Logger(ex.Message)
+                StatusTxt = "Error: " + ex.Message
+                PBarVisibility = False
+                Return False
+            End Try
             If response.IsSuccessStatusCode Then
                 Dim resData As SpecSnapshotResponse = Await response.Content.ReadFromJsonAsync(Of SpecSnapshotResponse)()
                 If resData IsNot Nothing Then
@@ -392,7 +401,7 @@ Public Class VM_CloudIssue
                         Logger("Error: " + resData.message.display.title + resData.message.display.content)
                         Logger(response.ReasonPhrase)
                         Logger(response.StatusCode.ToString())
-                        Logger(response.Content.ToString())
+                        Logger(Await response.Content.ReadAsStringAsync())
                         PBarVisibility = False
                         Return False
                     End If
@@ -400,7 +409,7 @@ Public Class VM_CloudIssue
             Else
                 Logger(response.ReasonPhrase)
                 Logger(response.StatusCode.ToString())
-                Logger(response.Content.ToString())
+                Logger(Await response.Content.ReadAsStringAsync())
                 StatusTxt = "Error: " + response.ReasonPhrase
                 PBarVisibility = False
                 Return False
