@@ -23,7 +23,7 @@ Partial Public Class MKPalette
         If myVMTest IsNot Nothing Then
             Dim myVM As VM_Main = TryCast(myVMTest, VM_Main)
             If myVM IsNot Nothing Then
-                myVM.LoggedIn = Not myVM.LoggedIn
+                myVM.LoggedIn = False
                 Dim client As HttpClient = New HttpClient()
                 Dim restPWDAccount = New Account() With {
                     .grant_type = "password",
@@ -32,9 +32,16 @@ Partial Public Class MKPalette
                     .userStatCADDesc = "string",
                     .userStatOS = "string"
                 }
-                Dim response As HttpResponseMessage = client.PostAsJsonAsync(SharedCode.mkAPIAddress + "/mk3/accounts", restPWDAccount).Result
+                Dim response As HttpResponseMessage
+                Try
+                    response = Await client.PostAsJsonAsync(SharedCode.mkAPIAddress + "/mk3/accounts", restPWDAccount)
+                Catch eLogin As Exception
+                    myVM.Mk_Credentials.Message = "Error" + vbCrLf + vbCrLf + eLogin.Message
+                    myVM.SelectedTabIndex = 0
+                    Exit Sub
+                End Try
                 If response.StatusCode = System.Net.HttpStatusCode.OK Then
-                    Dim account_ret As Account_Ret = JsonConvert.DeserializeObject(Of Account_Ret)(response.Content.ReadAsStringAsync().Result)
+                    Dim account_ret As Account_Ret = JsonConvert.DeserializeObject(Of Account_Ret)(Await response.Content.ReadAsStringAsync())
                     If account_ret.state = "1" Then
                         SharedCode.SharedVM = myVM
                         myVM.Mk_Credentials.SessionToken = account_ret.data.sessionkey
@@ -79,12 +86,12 @@ Partial Public Class MKPalette
                                         intLoopStopper = intLoopStopper + 1
                                     End While
 
-                                    If mySpecSummaryResult.state = "1" Then
+                                    If mySpecSummaryResult IsNot Nothing AndAlso mySpecSummaryResult.state = "1" Then
                                         myVM.Mk_SpecSummary = mySpecSummaryResult
                                         myVM.Mk_Credentials.KeynoteDisplayPrefID = mySpecSummaryResult.data.keynoteDisplayPrefID
                                         myVM.Mk_Credentials.KeynoteDisplayExceptions = mySpecSummaryResult.data.keynoteDisplayExceptions
                                         Me.populateCompanySpecTree(myVM)
-                                    Else
+                                    ElseIf mySpecSummaryResult IsNot Nothing Then
                                         myVM.LoggedIn = False
                                         myVM.Mk_Credentials.Message = mySpecSummaryResult.message.title + vbCrLf + vbCrLf + mySpecSummaryResult.message.desc
 
@@ -98,8 +105,12 @@ Partial Public Class MKPalette
                                     Dim specDataDeserial As NS_SpecData.SpecDataRoot = JsonConvert.DeserializeObject(Of NS_SpecData.SpecDataRoot)(strData)
                                     Using clientGetSpecLastUpdated As HttpClient = New HttpClient()
                                         clientGetSpecLastUpdated.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-                                        Dim SpecLastUpdated As NS_SpecLastUpdated.SpecLastUpdated = Await clientGetSpecLastUpdated.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress + "/mk3/specs-last-updated/" + currentSPecProject.ProjectGUID + "?versionKey=YOUR_VERSION_KEY")
-                                        If SpecLastUpdated.data.dateUpdated.ToString <> specDataDeserial.data.specData.specification.dateUpdated.ToString Then
+                                        Dim SpecLastUpdated As NS_SpecLastUpdated.SpecLastUpdated = Nothing
+                                        Try
+                                            SpecLastUpdated = Await clientGetSpecLastUpdated.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress + "/mk3/specs-last-updated/" + currentSPecProject.ProjectGUID + "?versionKey=" + myVM.Mk_Credentials.VersionKey)
+                                        Catch eSpecLastUpdated As Exception
+                                        End Try
+                                        If SpecLastUpdated Is Nothing OrElse SpecLastUpdated.data.dateUpdated.ToString <> specDataDeserial.data.specData.specification.dateUpdated.ToString Then
                                             myVM.UseCache = False
                                             SharedCode.SpecGUIDHasChanged = True
 
@@ -167,7 +178,7 @@ Partial Public Class MKPalette
                             myVM.IsNotFamilyDoc = False
                             myVM.SelectedTabIndex = 4
                         Else
-                            If args.PreviousActiveView.Document.PathName <> args.Document.PathName Then
+                            If args.PreviousActiveView Is Nothing OrElse args.PreviousActiveView.Document.PathName <> args.Document.PathName Then
                                 'Export snap file
                                 Dim clsMKJsonUtils As New MKJsonUtils()
                                 clsMKJsonUtils.ExportSnapFile(SharedCode.SharedVM.SelectedSpecGUID)
@@ -182,7 +193,7 @@ Partial Public Class MKPalette
                                         Dim specDataDeserial As NS_SpecData.SpecDataRoot = JsonConvert.DeserializeObject(Of NS_SpecData.SpecDataRoot)(strData)
                                         Using clientGetSpecLastUpdated As HttpClient = New HttpClient()
                                             clientGetSpecLastUpdated.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-                                            Dim SpecLastUpdated As NS_SpecLastUpdated.SpecLastUpdated = Await clientGetSpecLastUpdated.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress + "/mk3/specs-last-updated/" + currentSPecProject.ProjectGUID + "?versionKey=YOUR_VERSION_KEY")
+                                            Dim SpecLastUpdated As NS_SpecLastUpdated.SpecLastUpdated = Await clientGetSpecLastUpdated.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress + "/mk3/specs-last-updated/" + currentSPecProject.ProjectGUID + "?versionKey=" + myVM.Mk_Credentials.VersionKey)
                                             If SpecLastUpdated.data.dateUpdated.ToString <> specDataDeserial.data.specData.specification.dateUpdated.ToString Then
                                                 myVM.UseCache = False
                                                 SharedCode.SpecGUIDHasChanged = True
@@ -225,7 +236,8 @@ Partial Public Class MKPalette
 
 
         Catch ex As Exception
-
+            SharedCode.Logger(ex.Message & vbCrLf & ex.StackTrace)
+            If SharedCode.SharedVM IsNot Nothing Then SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
         End Try
 
     End Sub
