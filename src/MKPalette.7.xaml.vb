@@ -103,13 +103,14 @@ Partial Public Class MKPalette
                                 End If
 
                                 ' A state of "1" counts as success. Any other state logs the user
-                                ' out, shows the server's message and returns to tab 0.
-                                If summaryRetrieved.state = "1" Then
+                                ' out, shows the server's message and returns to tab 0. With no
+                                ' answer after the retries, the summary stays unset for the next visit.
+                                If summaryRetrieved IsNot Nothing AndAlso summaryRetrieved.state = "1" Then
                                     VM_Main.Mk_SpecSummary = summaryRetrieved
                                     VM_Main.Mk_Credentials.KeynoteDisplayPrefID = summaryRetrieved.data.keynoteDisplayPrefID
                                     VM_Main.Mk_Credentials.KeynoteDisplayExceptions = summaryRetrieved.data.keynoteDisplayExceptions
                                     populateCompanySpecTree(VM_Main)
-                                Else
+                                ElseIf summaryRetrieved IsNot Nothing Then
                                     VM_Main.LoggedIn = False
                                     ' The message is the title, a blank line, then the
                                     ' description.
@@ -121,8 +122,8 @@ Partial Public Class MKPalette
                         Else
                             Dim SpecList = VM_Main.Mk_SpecSummary.data.specData.ToList()
                             ' The label uses the practice name of the first specification whose
-                            ' type is "Internal".
-                            Dim practiceName = SpecList.Where(Function(x) x.spectype = "Internal").FirstOrDefault().practiceName
+                            ' type is "Internal"; with none, the name is left blank.
+                            Dim practiceName = SpecList.Where(Function(x) x.spectype = "Internal").FirstOrDefault()?.practiceName
                             VM_Main.TopLabel = practiceName & " - Specifications"
 
                         End If
@@ -172,7 +173,9 @@ Partial Public Class MKPalette
                                     End If
                                 Else
 
-                                    VM_Main.TopLabel = VM_Main.SpecDataRoot.data.specData.specification.projectName & " - " & VM_Main.SpecDataRoot.data.specData.specification.specificationName
+                                    If Not VM_Main.SpecDataRoot Is Nothing Then
+                                        VM_Main.TopLabel = VM_Main.SpecDataRoot.data.specData.specification.projectName & " - " & VM_Main.SpecDataRoot.data.specData.specification.specificationName
+                                    End If
 
                                     If VM_Main.IsUpToDate = False Then
                                         VM_Main.Status = "MasterKey and Revit are out of Sync"
@@ -281,9 +284,10 @@ Partial Public Class MKPalette
                     webview2.Source = uri
                     webview2.CoreWebView2.Settings.AreDevToolsEnabled = False
 
-                    ' This hides the scrollbars on the page's root element.
+                    ' This hides the scrollbars on the page's root element, once each page
+                    ' has loaded, since setting Source only starts the navigation.
                     Dim script As String = "document.documentElement.style.overflow = 'hidden';"
-                    Await webview2.ExecuteScriptAsync(script)
+                    AddHandler webview2.NavigationCompleted, Async Sub(s, a) Await webview2.ExecuteScriptAsync(script)
 
                     _webBrowserMasterBIMInitialized = True
                 End If
