@@ -39,17 +39,22 @@ Partial Public Class MKPalette
         ' non-"1" state.
         client.DefaultRequestHeaders.Add("sessionKey", myVM.Mk_Credentials.SessionToken)
 
-        Dim obj_Specs = Await client.GetFromJsonAsync(Of SpecSummary)(SharedCode.mkAPIAddress & "/mk3/specs-summary?versionKey=" & myVM.Mk_Credentials.VersionKey)
+        Dim obj_Specs As SpecSummary = Nothing
+        Try
+            obj_Specs = Await client.GetFromJsonAsync(Of SpecSummary)(SharedCode.mkAPIAddress & "/mk3/specs-summary?versionKey=" & myVM.Mk_Credentials.VersionKey)
+        Catch ex As Exception
+            Logger(ex.Message & vbCrLf & ex.StackTrace)
+        End Try
 
         ' Only state "1" counts as success; any other value logs the user out and shows the server
-        ' message on tab 0.
-        If obj_Specs.state = "1" Then
+        ' message on tab 0. A failed request is logged and leaves the tree as it was.
+        If obj_Specs IsNot Nothing AndAlso obj_Specs.state = "1" Then
             myVM.Mk_SpecSummary = obj_Specs
             myVM.Mk_Credentials.KeynoteDisplayPrefID = obj_Specs.data.keynoteDisplayPrefID
             myVM.Mk_Credentials.KeynoteDisplayExceptions = obj_Specs.data.keynoteDisplayExceptions
 
             populateCompanySpecTree(myVM)
-        Else
+        ElseIf obj_Specs IsNot Nothing Then
             myVM.LoggedIn = False
             myVM.Mk_Credentials.Message = obj_Specs.message.title & vbCrLf & vbCrLf & obj_Specs.message.desc
             myVM.SelectedTabIndex = 0
@@ -63,7 +68,7 @@ Partial Public Class MKPalette
     Private Async Sub Application_DocumentOpened(sender As Object, e As Autodesk.Revit.DB.Events.DocumentOpenedEventArgs)
         Try
             ' Check if command run from family Document
-            Logger("DocumentOpened => " & e.Document.ActiveView.Name & " in document " & e.Document.Title)
+            Logger("DocumentOpened => " & e.Document.ActiveView?.Name & " in document " & e.Document.Title)
             Logger("View is Family Document => " & e.Document.ToString)
 
             ' The pane lookup has its own Try so a failure there is only logged and the rest of
@@ -111,7 +116,7 @@ Partial Public Class MKPalette
 
                         client.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
 
-                        Dim obj_Specs = Await client.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress & "/mk3/specs-last-updated/" & reReadPguid.ProjectGUID & "?versionKey=YOUR_VERSION_KEY")
+                        Dim obj_Specs = Await client.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress & "/mk3/specs-last-updated/" & reReadPguid.ProjectGUID & "?versionKey=" & myVM.Mk_Credentials.VersionKey)
 
                         ' The dates are compared as text, so any difference, including formatting,
                         ' counts as an update.
@@ -157,7 +162,9 @@ Partial Public Class MKPalette
             signalRCon = New HubConnectionBuilder().WithUrl(hubURL).WithAutomaticReconnect().Build
 
             signalRCon.On(Of String)("ReceiveMessage", Async Function(message)
-                                                           Dim vmResource = FindResource("MyViewModelInstance")
+                                                           ' Hub messages arrive on a background thread; the
+                                                           ' resource lookup runs on the palette's own thread.
+                                                           Dim vmResource = Dispatcher.Invoke(Function() FindResource("MyViewModelInstance"))
                                                            If vmResource Is Nothing Then
                                                                Exit Function
                                                            End If
