@@ -252,7 +252,7 @@ Partial Public Class MKPalette
 
     Private Sub Application_DocumentClosing(sender As Object, e As Autodesk.Revit.DB.Events.DocumentClosingEventArgs)
 
-        Logger("DocumentClosing => " & e.Document.ActiveView.Name & " in document " & e.Document.Title)
+        Logger("DocumentClosing => " & e.Document.ActiveView?.Name & " in document " & e.Document.Title)
 
         Logger("View is Family Document => " & e.Document.ToString)
 
@@ -270,8 +270,8 @@ Partial Public Class MKPalette
         End Try
 
         Try
-            ' A snapshot is written only for a logged-in user. Errors are swallowed so that
-            ' closing the document is never interrupted.
+            ' A snapshot is written only for a logged-in user. Errors are logged, not thrown, so
+            ' that closing the document is never interrupted.
             If SharedCode.SharedVM.LoggedIn = True Then
                 'close current document's palette data so its updated after reloading older or newer document if there is any.
                 Dim x As New MKJsonUtils
@@ -285,7 +285,8 @@ Partial Public Class MKPalette
                 ' selects after a successful login.
                 SharedCode.SharedVM.SelectedTabIndex = 1
             End If
-        Catch
+        Catch ex As Exception
+            SharedCode.Logger(ex.Message & vbNewLine & ex.StackTrace)
         End Try
 
     End Sub
@@ -294,6 +295,10 @@ Partial Public Class MKPalette
 
 #Region "Login Window & SignalR Connect/Disconnect to Server"
     Private Sub LogUserIn()
+
+        ' SharedVM is set on every path, also when the session check fails or throws, because
+        ' themeChanged and DocumentClosing both read SharedCode.SharedVM.
+        SharedCode.SharedVM = TryCast(Me.FindResource("MyViewModelInstance"), VM_Main)
 
         ' The folder is created before the activation file is checked, so a first run ends with an
         ' existing folder even though no file is present yet.
@@ -328,8 +333,8 @@ Partial Public Class MKPalette
                         ' runs from the constructor, the palette waits on the network before it
                         ' finishes building.
                         Dim response As HttpResponseMessage = client.GetAsync(mkAPIAddress & "/mk3/mk-version/Get-current-mk-version-message?versionKey=78b87ccc-2090-4E06-8254-0E186358823F").Result
-                        ' Any status other than OK leaves LoggedIn and SharedCode.SharedVM
-                        ' untouched. No login tab is selected in that case either.
+                        ' Any status other than OK leaves LoggedIn untouched. No login tab is
+                        ' selected in that case either.
                         If response.StatusCode = HttpStatusCode.OK Then
                             Dim mk3User = Newtonsoft.Json.JsonConvert.DeserializeObject(Of MK_Version)(response.Content.ReadAsStringAsync().Result)
                             ' Only a state of "1" counts as a valid session. Every other value
@@ -339,9 +344,6 @@ Partial Public Class MKPalette
                                 If oVM IsNot Nothing Then
                                     Dim VM As VM_Main = TryCast(oVM, VM_Main)
                                     If VM IsNot Nothing Then
-                                        ' SharedVM is assigned before anything else, because
-                                        ' themeChanged and DocumentClosing both read
-                                        ' SharedCode.SharedVM.
                                         SharedCode.SharedVM = VM
 
                                         ' The decrypted credentials are kept on the view model, so
@@ -407,7 +409,8 @@ Partial Public Class MKPalette
     End Sub
 
     Private Function HubConnection_Closed(ByVal exception As System.Exception) As System.Threading.Tasks.Task
-        System.Windows.Forms.MessageBox.Show(String.Format("Connection closed: {0}", exception.Message))
+        System.Windows.Forms.MessageBox.Show(String.Format("Connection closed: {0}", exception?.Message))
+        Return System.Threading.Tasks.Task.CompletedTask
     End Function
 
 
