@@ -28,7 +28,7 @@ Partial Public Class MKPalette
     ''' <summary>
     ''' Builds the tree as root, then status (Being Edited, Completed, Shared), then project, then
     ''' spec leaves that carry MkData. Shared adds a practice level above project. Any exception is
-    ''' swallowed.
+    ''' logged and leaves the tree as it was.
     ''' </summary>
     Private Sub populateCompanySpecTree(myViewModel As VM_Main)
         Try
@@ -41,9 +41,8 @@ Partial Public Class MKPalette
             Dim groupCompleteData_projectName = myViewModel.Mk_SpecSummary.data.specData.ToList.Where(Function(e) e.spectype = "Internal" AndAlso e.specStatus = "Complete").OrderBy(Function(e) e.projectName).ToList.GroupBy(Function(e) e.projectName)
 
             'Update Top Text
-            Dim perData_practice As String = myViewModel.Mk_SpecSummary.data.specData.ToList.Where(Function(d) d.spectype = "Internal").FirstOrDefault.practiceName
-            ' When no Internal spec exists, FirstOrDefault returns Nothing and the previous line
-            ' throws. The empty Catch then leaves both the label and the tree unchanged.
+            Dim perData_practice As String = myViewModel.Mk_SpecSummary.data.specData.ToList.Where(Function(d) d.spectype = "Internal").FirstOrDefault?.practiceName
+            ' When no Internal spec exists, the practice name is left blank.
             myViewModel.TopLabel = perData_practice & " - Specifications"
 
             'Create Node Data for TreeView
@@ -107,7 +106,7 @@ Partial Public Class MKPalette
             treeView.ExpandAll()
 
         Catch ex As Exception
-
+            Logger(ex.Message & vbCrLf & ex.StackTrace)
         End Try
     End Sub
 
