@@ -91,15 +91,14 @@ Partial Public Class MKPalette
                         'Only display treeview with filtered results.   Move through the list of nodes that match the search term (filteredNodes) and look for each of these nodes within the "flatListOfNodes" list.  Once the nodes are found, move up the tree (using the ParentNode property) and append (.add) each 'parent node to "finalFilteredNodes" list 
                         Dim finalFilteredNodes As New ObservableCollection(Of NodeData_SpecSummary)
                         ' Each match is placed under copies of its ancestors, found by Id in the
-                        ' flat list. A new branch is added to the root of the result only when
-                        ' three ancestors exist above the match, and the copy of the third one
-                        ' becomes the root. Shorter chains only join ancestors that are already in
-                        ' the result.
+                        ' flat list, up to three ancestors above the match. The topmost copy
+                        ' joins an ancestor already in the result, or else becomes a root of the
+                        ' result; a matching root node is placed on its own.
                         For Each n As NodeData_SpecSummary In filteredNodes
 
-                            ' A match whose ParentNode is Nothing is never placed in the result,
-                            ' so a matching root node does not appear on its own.
-                            If n.ParentNode IsNot Nothing Then
+                            If n.ParentNode Is Nothing Then
+                                finalFilteredNodes.Add(n)
+                            Else
 
                                 'when a search term matches a node (or SubNode) this function searchs for its parent In the TreeView.
                                 Dim TopLvlParentNode As NodeData_SpecSummary = (From i In flatListOfNodes Where i.Id = n.ParentNode).FirstOrDefault
@@ -142,13 +141,20 @@ Partial Public Class MKPalette
                                                         Dim oldParentNode2 As NodeData_SpecSummary = (From i In flatListOfNodes Where i.Id = tempFilteredParentToAppend2.ParentNode).FirstOrDefault
 
                                                         If oldParentNode2 IsNot Nothing Then
-                                                            Dim tempFilteredParentToAppend3 As New NodeData_SpecSummary With {.Id = oldParentNode2.Id, .Title = oldParentNode2.Title, .ParentNode = oldParentNode2.ParentNode, .MkData = oldParentNode2.MkData, .Level = oldParentNode2.Level, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
-                                                            tempFilteredParentToAppend3.SubNodes.Add(tempFilteredParentToAppend2)
+                                                            tempFilteredParent = getParentNode(oldParentNode2.Id, finalFilteredNodes)
+                                                            If tempFilteredParent Is Nothing Then
+                                                                Dim tempFilteredParentToAppend3 As New NodeData_SpecSummary With {.Id = oldParentNode2.Id, .Title = oldParentNode2.Title, .ParentNode = oldParentNode2.ParentNode, .MkData = oldParentNode2.MkData, .Level = oldParentNode2.Level, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
+                                                                tempFilteredParentToAppend3.SubNodes.Add(tempFilteredParentToAppend2)
 
-                                                            'Add the whole node WITH SUBNODES to the new TreeView object
-                                                            finalFilteredNodes.Add(tempFilteredParentToAppend3)
+                                                                'Add the whole node WITH SUBNODES to the new TreeView object
+                                                                finalFilteredNodes.Add(tempFilteredParentToAppend3)
+                                                            Else
+                                                                tempFilteredParent.SubNodes.Add(tempFilteredParentToAppend2)
+                                                            End If
                                                         End If
 
+                                                    Else
+                                                        finalFilteredNodes.Add(tempFilteredParentToAppend2)
                                                     End If
                                                 Else
 
@@ -160,6 +166,8 @@ Partial Public Class MKPalette
 
                                             End If
 
+                                        Else
+                                            finalFilteredNodes.Add(tempFilteredParentToAppend)
                                         End If
 
                                     Else
@@ -395,7 +403,7 @@ Partial Public Class MKPalette
 
                         'If title contains searchText then strip subnodes out of node and just add node
                         'This resets subnode to nothing in the temp node to be added to the temp search Collection.  Otherwise full parent nodes with sub nodes are added twice to the collection.  Once as a stand-alone main node and then again under it's parent node.
-                        Dim nNoSubNodes As New NodeData_SpecSummary With {.Title = subNode.Title, .ParentNode = subNode.ParentNode, .MkData = subNode.MkData, .Level = subNode.Level, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
+                        Dim nNoSubNodes As New NodeData_SpecSummary With {.Id = subNode.Id, .Title = subNode.Title, .ParentNode = subNode.ParentNode, .MkData = subNode.MkData, .Level = subNode.Level, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary)}
 
                         filteredNodes.Add(nNoSubNodes)  'If the Title just has the child node then add the parent node with no child nodes since we will add the child node eleswhere 
 
@@ -593,9 +601,9 @@ Partial Public Class MKPalette
             If treeView.Dispatcher.CheckAccess Then
                 tempTreeView = treeView
             Else
-                treeView.Dispatcher.BeginInvoke(Sub()
-                                                    tempTreeView = treeView
-                                                End Sub)
+                treeView.Dispatcher.Invoke(Sub()
+                                               tempTreeView = treeView
+                                           End Sub)
             End If
 
             For Each n As TreeViewNode In tempTreeView.Nodes
