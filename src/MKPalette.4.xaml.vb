@@ -295,45 +295,45 @@ Partial Public Class MKPalette
             End If
             ' Encoding.Unicode writes UTF-16 little-endian with a byte order mark. False truncates
             ' any file already at the path.
-            Dim strWrite As New StreamWriter(fPath, False, Encoding.Unicode)
+            Using strWrite As New StreamWriter(fPath, False, Encoding.Unicode)
 
-            For Each item As NodeData_SpecDetail In SharedCode.SharedVM.MkNodeInfo_SpecDetail
-                ' Each row is number, title and parent number, tab separated. Top-level rows have
-                ' no parent column.
-                strWrite.WriteLine(item.Number & vbTab & item.Title)
-                If item.SubNodes.Count > 0 Then
-                    For Each subNode1 As NodeData_SpecDetail In item.SubNodes
-                        If subNode1.Number = "Add Keynote" Or subNode1.Number = "Add Custom Note" Then Continue For
-                        ' A soft-deleted node at this level is skipped together with everything
-                        ' under it, because Continue For comes before the descent.
-                        If subNode1.IsSoftDeleted Then Continue For
-                        strWrite.WriteLine(subNode1.Number & vbTab & subNode1.Title & vbTab & item.Number)
-                        If subNode1.SubNodes IsNot Nothing Then
-                            For Each subNode2 As NodeData_SpecDetail In subNode1.SubNodes
-                                strWrite.WriteLine(subNode2.Number & vbTab & subNode2.Title & vbTab & subNode1.Number)
-                                If subNode2.LineTwoText IsNot Nothing AndAlso subNode2.LineTwoText <> "" Then
-                                    ' Line-two text goes on its own row, keyed by the number with
-                                    ' a trailing "." so it sorts after its first line.
-                                    strWrite.WriteLine(subNode2.Number & "." & vbTab & subNode2.LineTwoText & vbTab & subNode1.Number)
-                                End If
-                                If subNode2.SubNodes IsNot Nothing Then
-                                    For Each subNode3 As NodeData_SpecDetail In subNode2.SubNodes
-                                        If subNode3.IsSoftDeleted Then Continue For
-                                        If subNode3.Number = "Add Keynote" Or subNode3.Number = "Add Custom Note" Then Continue For
-                                        strWrite.WriteLine(subNode3.Number & vbTab & subNode3.Title & vbTab & subNode2.Number)
-                                        If subNode3.LineTwoText IsNot Nothing AndAlso subNode3.LineTwoText <> "" Then
-                                            strWrite.WriteLine(subNode3.Number & "." & vbTab & subNode3.LineTwoText & vbTab & subNode2.Number)
-                                        End If
+                For Each item As NodeData_SpecDetail In SharedCode.SharedVM.MkNodeInfo_SpecDetail
+                    ' Each row is number, title and parent number, tab separated. Top-level rows have
+                    ' no parent column.
+                    strWrite.WriteLine(item.Number & vbTab & item.Title)
+                    If item.SubNodes.Count > 0 Then
+                        For Each subNode1 As NodeData_SpecDetail In item.SubNodes
+                            If subNode1.Number = "Add Keynote" Or subNode1.Number = "Add Custom Note" Then Continue For
+                            ' A soft-deleted node at this level is skipped together with everything
+                            ' under it, because Continue For comes before the descent.
+                            If subNode1.IsSoftDeleted Then Continue For
+                            strWrite.WriteLine(subNode1.Number & vbTab & subNode1.Title & vbTab & item.Number)
+                            If subNode1.SubNodes IsNot Nothing Then
+                                For Each subNode2 As NodeData_SpecDetail In subNode1.SubNodes
+                                    strWrite.WriteLine(subNode2.Number & vbTab & subNode2.Title & vbTab & subNode1.Number)
+                                    If subNode2.LineTwoText IsNot Nothing AndAlso subNode2.LineTwoText <> "" Then
+                                        ' Line-two text goes on its own row, keyed by the number with
+                                        ' a trailing "." so it sorts after its first line.
+                                        strWrite.WriteLine(subNode2.Number & "." & vbTab & subNode2.LineTwoText & vbTab & subNode1.Number)
+                                    End If
+                                    If subNode2.SubNodes IsNot Nothing Then
+                                        For Each subNode3 As NodeData_SpecDetail In subNode2.SubNodes
+                                            If subNode3.IsSoftDeleted Then Continue For
+                                            If subNode3.Number = "Add Keynote" Or subNode3.Number = "Add Custom Note" Then Continue For
+                                            strWrite.WriteLine(subNode3.Number & vbTab & subNode3.Title & vbTab & subNode2.Number)
+                                            If subNode3.LineTwoText IsNot Nothing AndAlso subNode3.LineTwoText <> "" Then
+                                                strWrite.WriteLine(subNode3.Number & "." & vbTab & subNode3.LineTwoText & vbTab & subNode2.Number)
+                                            End If
 
-                                    Next
-                                End If
-                            Next
-                        End If
-                    Next
-                End If
+                                        Next
+                                    End If
+                                Next
+                            End If
+                        Next
+                    End If
 
-            Next
-            strWrite.Close()
+                Next
+            End Using
             System.Windows.Forms.MessageBox.Show("Exported Keynotes to:" + vbCrLf + vbCrLf + fPath, "Export Keynotes", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
 
         End If
@@ -364,39 +364,39 @@ Partial Public Class MKPalette
             If Not fPath.ToLower.EndsWith(".xls") Then
                 fPath = fPath & ".xls"
             End If
-            Dim strWrite As New StreamWriter(fPath, False, Encoding.Unicode)
+            Using strWrite As New StreamWriter(fPath, False, Encoding.Unicode)
 
-            For Each item As NodeData_SpecDetail In SharedCode.SharedVM.MkNodeInfo_SpecDetail
-                strWrite.WriteLine(item.Number & vbTab & item.Title)
-                If item.SubNodes.Count > 0 Then
-                    For Each subNode1 As NodeData_SpecDetail In item.SubNodes
-                        If subNode1.Number = "Add Keynote" Or subNode1.Number = "Add Custom Note" Then Continue For
-                        If subNode1.IsSoftDeleted Then Continue For
-                        strWrite.WriteLine(subNode1.Number & vbTab & subNode1.Title & vbTab & item.Number)
-                        If subNode1.SubNodes IsNot Nothing Then
-                            For Each subNode2 As NodeData_SpecDetail In subNode1.SubNodes
-                                strWrite.WriteLine(subNode2.Number & vbTab & subNode2.Title & vbTab & subNode1.Number)
-                                If subNode2.LineTwoText IsNot Nothing AndAlso subNode2.LineTwoText <> "" Then
-                                    strWrite.WriteLine(subNode2.Number & "." & vbTab & subNode2.LineTwoText & vbTab & subNode1.Number)
-                                End If
-                                If subNode2.SubNodes IsNot Nothing Then
-                                    For Each subNode3 As NodeData_SpecDetail In subNode2.SubNodes
-                                        If subNode3.IsSoftDeleted Then Continue For
-                                        If subNode3.Number = "Add Keynote" Or subNode3.Number = "Add Custom Note" Then Continue For
-                                        strWrite.WriteLine(subNode3.Number & vbTab & subNode3.Title & vbTab & subNode2.Number)
-                                        If subNode3.LineTwoText IsNot Nothing AndAlso subNode3.LineTwoText <> "" Then
-                                            strWrite.WriteLine(subNode3.Number & "." & vbTab & subNode3.LineTwoText & vbTab & subNode2.Number)
-                                        End If
+                For Each item As NodeData_SpecDetail In SharedCode.SharedVM.MkNodeInfo_SpecDetail
+                    strWrite.WriteLine(item.Number & vbTab & item.Title)
+                    If item.SubNodes.Count > 0 Then
+                        For Each subNode1 As NodeData_SpecDetail In item.SubNodes
+                            If subNode1.Number = "Add Keynote" Or subNode1.Number = "Add Custom Note" Then Continue For
+                            If subNode1.IsSoftDeleted Then Continue For
+                            strWrite.WriteLine(subNode1.Number & vbTab & subNode1.Title & vbTab & item.Number)
+                            If subNode1.SubNodes IsNot Nothing Then
+                                For Each subNode2 As NodeData_SpecDetail In subNode1.SubNodes
+                                    strWrite.WriteLine(subNode2.Number & vbTab & subNode2.Title & vbTab & subNode1.Number)
+                                    If subNode2.LineTwoText IsNot Nothing AndAlso subNode2.LineTwoText <> "" Then
+                                        strWrite.WriteLine(subNode2.Number & "." & vbTab & subNode2.LineTwoText & vbTab & subNode1.Number)
+                                    End If
+                                    If subNode2.SubNodes IsNot Nothing Then
+                                        For Each subNode3 As NodeData_SpecDetail In subNode2.SubNodes
+                                            If subNode3.IsSoftDeleted Then Continue For
+                                            If subNode3.Number = "Add Keynote" Or subNode3.Number = "Add Custom Note" Then Continue For
+                                            strWrite.WriteLine(subNode3.Number & vbTab & subNode3.Title & vbTab & subNode2.Number)
+                                            If subNode3.LineTwoText IsNot Nothing AndAlso subNode3.LineTwoText <> "" Then
+                                                strWrite.WriteLine(subNode3.Number & "." & vbTab & subNode3.LineTwoText & vbTab & subNode2.Number)
+                                            End If
 
-                                    Next
-                                End If
-                            Next
-                        End If
-                    Next
-                End If
+                                        Next
+                                    End If
+                                Next
+                            End If
+                        Next
+                    End If
 
-            Next
-            strWrite.Close()
+                Next
+            End Using
             System.Windows.Forms.MessageBox.Show("Exported Keynotes to:" + vbCrLf + vbCrLf + fPath, "Export Keynotes", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
 
         End If
