@@ -361,7 +361,7 @@ Public Class VM_CloudIssue
             .includeAllWorkSections = isAllItemsChecked(),
             .selectedWorkSections = selectedWorksection,
             .snapshotName = Me.CloudIssueName,
-            .versionKey = "YOUR_VERSION_KEY"
+            .versionKey = SharedCode.SharedVM.Mk_Credentials.VersionKey
         }
 
         ' This Newtonsoft string is only logged. PostAsJsonAsync serializes the same object
