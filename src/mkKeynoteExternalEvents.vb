@@ -253,7 +253,7 @@ Public Class ExtEvent_LoadMKServer
             Dim service As ExternalService.ExternalService = ExternalService.ExternalServiceRegistry.GetService(ExternalService.ExternalServices.BuiltInExternalServices.ExternalResourceService)
 
             ' Removing first lets this run again without registering the same server id twice.
-            service.RemoveServer(SharedCode.mkServer.GetServerId)
+            If service.IsRegisteredServerId(SharedCode.mkServer.GetServerId) Then service.RemoveServer(SharedCode.mkServer.GetServerId)
             service.AddServer(SharedCode.mkServer)
 
         Catch ex As Exception

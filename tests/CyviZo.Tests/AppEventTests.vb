@@ -96,7 +96,7 @@ Public Class AppEventTests
         Assert.Equal(ExternalResourceLoadStatus.Success, reload())
     End Sub
 
-    ''' <summary>Job 15: the add-in's server replaces whatever holds its id, at the idle after the raise.</summary>
+    ''' <summary>Job 15: the add-in's server replaces whatever holds its id, or takes the free id, at the idle after the raise.</summary>
     <Fact>
     Public Sub LoadMKServerEvent_PutsTheAddInsServerBack_AtTheNextIdle()
         Dim service = ExternalServiceRegistry.GetService(ExternalServices.BuiltInExternalServices.ExternalResourceService)
@@ -105,6 +105,11 @@ Public Class AppEventTests
 
         ExternalEvent.Create(New ExtEvent_LoadMKServer()).Raise()
         Assert.NotSame(SharedCode.mkServer, service.GetServer(ServerId))
+        UiApp.Idle()
+        Assert.Same(SharedCode.mkServer, service.GetServer(ServerId))
+
+        service.RemoveServer(ServerId)
+        ExternalEvent.Create(New ExtEvent_LoadMKServer()).Raise()
         UiApp.Idle()
         Assert.Same(SharedCode.mkServer, service.GetServer(ServerId))
     End Sub
