@@ -196,8 +196,8 @@ Public Class ExtEvent_ReloadSpec
 	End Sub
 
 	''' <summary>
-	''' Reload runs in its own transaction and is rolled back only on Failure. Versions are logged
-	''' before and after for comparison. Exceptions are logged and not rethrown.
+	''' Reload runs in its own transaction, rolled back on Failure or when Reload throws. Versions
+	''' are logged before and after for comparison. Exceptions are logged and not rethrown.
 	''' </summary>
 	Private Sub reloadResource(doc As Document)
 
@@ -212,15 +212,17 @@ Public Class ExtEvent_ReloadSpec
 
 			Logger("Keynote Table version before Reload = " + gTar.Version.ToString)
 
-			Dim t As Autodesk.Revit.DB.Transaction = New Transaction(doc, "Reload")
-			t.Start()
-			Dim resourceLoadStatus As Autodesk.Revit.DB.ExternalResourceLoadStatus = gKt.Reload(gLoadResult)
+			Dim resourceLoadStatus As Autodesk.Revit.DB.ExternalResourceLoadStatus
+			Using t As Autodesk.Revit.DB.Transaction = New Transaction(doc, "Reload")
+				t.Start()
+				resourceLoadStatus = gKt.Reload(gLoadResult)
 
-			If (resourceLoadStatus = ExternalResourceLoadStatus.Failure) Then
-				t.RollBack()
-			Else
-				t.Commit()
-			End If
+				If (resourceLoadStatus = ExternalResourceLoadStatus.Failure) Then
+					t.RollBack()
+				Else
+					t.Commit()
+				End If
+			End Using
 
 			Dim gTar2 As Autodesk.Revit.DB.ExternalResourceReference = gKt.GetExternalResourceReference(Autodesk.Revit.DB.ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable)
 
