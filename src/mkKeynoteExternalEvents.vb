@@ -46,10 +46,16 @@ Public Class ExtEvent_ChangeSpec
 
         Using httpClient As HttpClient = New HttpClient()
             httpClient.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-            ' Result blocks Revit's thread until the response arrives. A failed request throws out
-            ' of Execute before the project is touched.
-            updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
-            SharedCode.exportToCache(updatedSpecData)
+            ' Result blocks Revit's thread until the response arrives. A failed request is shown,
+            ' the progress bar hidden and Execute left before the project is touched.
+            Try
+                updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
+                SharedCode.exportToCache(updatedSpecData)
+            Catch ex As Exception
+                SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
+                MsgBox(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString, MsgBoxStyle.ApplicationModal)
+                Exit Sub
+            End Try
         End Using
         SharedCode.ManRefresh = True
 
@@ -189,13 +195,15 @@ Public Class ExtEvent_ChangeSpec
 
                     results = New Autodesk.Revit.DB.KeyBasedTreeEntriesLoadResults()
 
-                    Dim te As Transaction = New Transaction(doc, "Reload")
-                    te.Start()
+                    ' Disposing the transaction rolls it back when LoadFrom throws before Commit.
+                    Using te As Transaction = New Transaction(doc, "Reload")
+                        te.Start()
 
-                    ' LoadFrom changes the document, so it must run inside the open transaction.
-                    table.LoadFrom(e, results)
+                        ' LoadFrom changes the document, so it must run inside the open transaction.
+                        table.LoadFrom(e, results)
 
-                    te.Commit()
+                        te.Commit()
+                    End Using
 
                     For Each failureMsg In results.GetFailureMessages()
 
