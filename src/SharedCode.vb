@@ -382,9 +382,9 @@ Module SharedCode
 
                             l_MasterkeyElements.Add(l_elemDetails)
                         Else
-                            ' Elements whose category id equals -2005029 skip the rest of the loop
-                            ' body through canceledit.
-                            If elem.Category.Id.ToString = -2005029 Then
+                            ' Elements without a category or whose category id equals -2005029
+                            ' skip the rest of the loop body through canceledit.
+                            If elem.Category Is Nothing OrElse elem.Category.Id.ToString = -2005029 Then
                                 GoTo canceledit
                             Else
                                 ' The keynote value is the first non-empty one of the keynote
@@ -427,7 +427,7 @@ Module SharedCode
 
                         End If
                     Else
-                        If elem.Category.Id.ToString = -2005029 Then
+                        If elem.Category Is Nothing OrElse elem.Category.Id.ToString = -2005029 Then
                             GoTo canceledit
                         Else
                             Dim currentKN As String = ""

@@ -33,4 +33,19 @@ Public Class ReconcileTests
         Assert.Equal("Orphaned,Orphaned,Orphaned", values(orphaned))
         Assert.Equal("ws|gone|3411 1.1|text", LinkOf(orphaned))
     End Sub
+
+    ''' <summary>The element scan reconcile's audit rests on; a type without a category is passed over.</summary>
+    <Fact>
+    Public Sub ExistingElements_LinkedListed_UnlinkedKeynotedGathered_UncategorisedSkipped()
+        Dim doc = SpecProject("Scan")
+        Dim linked = Keyed(doc, New ElementType("linked"), "4611 3.1", BuiltInParameter.ALL_MODEL_KEYNOTE)
+        Link(linked, "4611", "c3", "4611 3.1")
+        Keyed(doc, New ElementType("unlinked"), "X 1", BuiltInParameter.ALL_MODEL_KEYNOTE)
+        doc.AddElement(New ElementType("uncategorised")).AddParameter("Keynote", "X 2", BuiltInParameter.ALL_MODEL_KEYNOTE)
+
+        Dim found = SharedCode.getExistingMKRevitElements()
+
+        Assert.Equal({"linked|c3"}, found.Select(Function(e) e.ElementName & "|" & e.KeynoteClauseGUID))
+        Assert.Equal({"unlinked|X 1"}, SharedCode.UnrelatedKNElements.Select(Function(e) e.ElementName & "|" & e.KeynoteNo))
+    End Sub
 End Class
