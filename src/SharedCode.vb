@@ -1083,7 +1083,7 @@ canceledit:
                                             ' "20.10.30.", specification now "20.10.40", so
                                             ' "20.10.40." is written.
                                             If RevitMKElement.KeynoteNo.EndsWith(".") Then
-                                                korgNew = kn_ng.KeynoteNo & "."
+                                                korgNew = newKN & "."
                                             End If
 
 

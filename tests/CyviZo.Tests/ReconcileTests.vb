@@ -20,12 +20,16 @@ Public Class ReconcileTests
         Dim gone = make("gone", "9999 1.1", "gone")
         Dim withdrawn = make("withdrawn", "3411 3.2", "c2")
         Dim duplicate = make("duplicate", "3411 9.1", "c4")
+        Dim dotted = make("dotted", "4611 3.5.", "c5")
+        SharedCode.kn_NextGenDoc.Add(New cl_kn_NextGenDoc With {.KeynoteNo = "4611 3.6.", .KeynoteText = "Battens", .KeynoteParant = "4611", .KeynoteGUID = "c5"})
 
         SharedCode.reconcileElements(doc)
 
         Dim values = Function(el As Element) String.Join(",", keynoteParams.Select(Function(b) Param(el, b)))
         Assert.Equal("4611 3.1,4611 3.1,4611 3.1", values(renumbered))
         Assert.Equal("4611|c3|4611 3.1|Plasterboard", LinkOf(renumbered))
+        Assert.Equal("4611 3.6.,4611 3.6.,4611 3.6.", values(dotted))
+        Assert.Equal("4611|c5|4611 3.6.|Battens", LinkOf(dotted))
         Assert.Equal("Removed,Removed,Removed", values(gone))
         Assert.Equal("ws|gone|Removed|", LinkOf(gone))
         Assert.Equal("Removed,Removed,Removed", values(withdrawn))
