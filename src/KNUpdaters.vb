@@ -39,8 +39,10 @@ Class KNTagsUpdater
                                         If r = False Then
                                             ' Declining ends the whole call, so the remaining
                                             ' added elements are left untouched. This flag is set
-                                            ' here because the final assignment is not reached.
+                                            ' and the dragged node cleared here because the final
+                                            ' assignment and the clearing below are not reached.
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
@@ -58,6 +60,7 @@ Class KNTagsUpdater
                                         Dim r As Boolean = displayWarning(tmp, KNNode.Number & ".")
                                         If r = False Then
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
@@ -80,6 +83,7 @@ Class KNTagsUpdater
                                         Dim r As Boolean = displayWarning(tmp, KNNode.Number)
                                         If r = False Then
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
@@ -94,6 +98,7 @@ Class KNTagsUpdater
                                         Dim r As Boolean = displayWarning(tmp, KNNode.Number & ".")
                                         If r = False Then
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
@@ -114,6 +119,7 @@ Class KNTagsUpdater
                                         Dim r As Boolean = displayWarning(tmp, KNNode.Number)
                                         If r = False Then
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
@@ -128,6 +134,7 @@ Class KNTagsUpdater
                                         Dim r As Boolean = displayWarning(tmp, KNNode.Number & ".")
                                         If r = False Then
                                             ProcessedUpdaterOnce = True
+                                            DraggedDropedNode = Nothing
                                             Exit Sub
                                         End If
                                     End If
