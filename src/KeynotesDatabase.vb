@@ -23,9 +23,8 @@ Friend NotInheritable Class KeynotesDatabase
     ' another level of complicity/flexibility. For this simple case when data base contains 
     ' keynotes for one table we do not manipulate with it.
     Public Shared Function IsValidDBKey(ByVal key As String) As Boolean
-        ' CBool accepts only "True"/"False" or numeric text. Any other key throws, and
-        ' LoadKeynoteEntries reports that through its outer Catch.
-        Return CBool(key)
+        ' Any key names the one table, so only a missing or empty key is refused.
+        Return Not String.IsNullOrEmpty(key)
     End Function
 
     ' Retrieve keynote entries that compells the provided key

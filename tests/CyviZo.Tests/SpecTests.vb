@@ -39,6 +39,13 @@ Public Class SpecTests
         Assert.StartsWith("MasterKey ver 4://", table.GetExternalResourceReference(ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable).InSessionPath)
         Dim entries = table.GetKeyBasedTreeEntries().Select(Function(e) e.Key & "<" & e.ParentKey).ToList()
         Assert.Equal({"3411<", "3411 3.1<3411", "3411_3.1.1<3411 3.1", "4611<", "4611 3.1<4611", "A1<"}, entries)
+
+        ' A reference whose key is not "1" names the same table.
+        Dim other As New ExternalResourceReference(ServerId, New Dictionary(Of String, String) From {{"DBKey", "A"}}, "", "")
+        Dim status As ExternalResourceLoadStatus
+        InTransaction(doc, Sub() status = table.LoadFrom(other, New KeyBasedTreeEntriesLoadResults()))
+        Assert.Equal(ExternalResourceLoadStatus.Success, status)
+        Assert.Equal(entries.Count, table.GetKeyBasedTreeEntries().Count())
     End Sub
 
     <Fact>
