@@ -71,6 +71,7 @@ Public Class ExtEvent_ReloadSpec
 
 		SharedVM.PBarVisibility = Visibility.Hidden
 		ManRefresh = False
+		_isCompleted = True
 
 	End Sub
 

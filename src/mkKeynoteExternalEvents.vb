@@ -99,6 +99,7 @@ Public Class ExtEvent_ChangeSpec
         SharedCode.SpecGUIDHasChanged = True
         SharedCode.SharedVM.SelectedTabIndex = 2
         SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
+        _isCompleted = True
     End Sub
     Private Sub orphanElements(ByVal mkelements As cl_ExistingRevitElements, t As Transaction, doc As Document)
         Try
