@@ -46,10 +46,16 @@ Public Class ExtEvent_ChangeSpec
 
         Using httpClient As HttpClient = New HttpClient()
             httpClient.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
-            ' Result blocks Revit's thread until the response arrives. A failed request throws out
-            ' of Execute before the project is touched.
-            updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
-            SharedCode.exportToCache(updatedSpecData)
+            ' Result blocks Revit's thread until the response arrives. A failed request is shown,
+            ' the progress bar hidden and Execute left before the project is touched.
+            Try
+                updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
+                SharedCode.exportToCache(updatedSpecData)
+            Catch ex As Exception
+                SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
+                MsgBox(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString, MsgBoxStyle.ApplicationModal)
+                Exit Sub
+            End Try
         End Using
         SharedCode.ManRefresh = True
 
@@ -93,6 +99,7 @@ Public Class ExtEvent_ChangeSpec
         SharedCode.SpecGUIDHasChanged = True
         SharedCode.SharedVM.SelectedTabIndex = 2
         SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
+        _isCompleted = True
     End Sub
     Private Sub orphanElements(ByVal mkelements As cl_ExistingRevitElements, t As Transaction, doc As Document)
         Try
@@ -189,13 +196,15 @@ Public Class ExtEvent_ChangeSpec
 
                     results = New Autodesk.Revit.DB.KeyBasedTreeEntriesLoadResults()
 
-                    Dim te As Transaction = New Transaction(doc, "Reload")
-                    te.Start()
+                    ' Disposing the transaction rolls it back when LoadFrom throws before Commit.
+                    Using te As Transaction = New Transaction(doc, "Reload")
+                        te.Start()
 
-                    ' LoadFrom changes the document, so it must run inside the open transaction.
-                    table.LoadFrom(e, results)
+                        ' LoadFrom changes the document, so it must run inside the open transaction.
+                        table.LoadFrom(e, results)
 
-                    te.Commit()
+                        te.Commit()
+                    End Using
 
                     For Each failureMsg In results.GetFailureMessages()
 
@@ -253,7 +262,7 @@ Public Class ExtEvent_LoadMKServer
             Dim service As ExternalService.ExternalService = ExternalService.ExternalServiceRegistry.GetService(ExternalService.ExternalServices.BuiltInExternalServices.ExternalResourceService)
 
             ' Removing first lets this run again without registering the same server id twice.
-            service.RemoveServer(SharedCode.mkServer.GetServerId)
+            If service.IsRegisteredServerId(SharedCode.mkServer.GetServerId) Then service.RemoveServer(SharedCode.mkServer.GetServerId)
             service.AddServer(SharedCode.mkServer)
 
         Catch ex As Exception
