@@ -49,7 +49,7 @@ Public Class ExtEvent_ChangeSpec
             ' Result blocks Revit's thread until the response arrives. A failed request is shown,
             ' the progress bar hidden and Execute left before the project is touched.
             Try
-                updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=YOUR_VERSION_KEY", CancellationToken.None).Result
+                updatedSpecData = httpClient.GetFromJsonAsync(Of SpecDataRoot)(SharedCode.mkAPIAddress & "/mk3/specs-detail/" & SharedCode.SharedVM.SelectedSpecGUID & "?versionKey=" & SharedCode.SharedVM.Mk_Credentials.VersionKey, CancellationToken.None).Result
                 SharedCode.exportToCache(updatedSpecData)
             Catch ex As Exception
                 SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
