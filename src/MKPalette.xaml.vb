@@ -344,8 +344,6 @@ Partial Public Class MKPalette
                                 If oVM IsNot Nothing Then
                                     Dim VM As VM_Main = TryCast(oVM, VM_Main)
                                     If VM IsNot Nothing Then
-                                        SharedCode.SharedVM = VM
-
                                         ' The decrypted credentials are kept on the view model, so
                                         ' later server calls can reuse the session token without
                                         ' reading the file again.
