@@ -24,7 +24,7 @@ Partial Public Class MKPalette
             Dim myVM As VM_Main = TryCast(myVMTest, VM_Main)
             If myVM IsNot Nothing Then
                 myVM.LoggedIn = False
-                Dim client As HttpClient = New HttpClient()
+                Using client As HttpClient = New HttpClient()
                 Dim restPWDAccount = New Account() With {
                     .grant_type = "password",
                     .username = myVM.Mk_Credentials.UserEmail,
@@ -148,6 +148,7 @@ Partial Public Class MKPalette
                     myVM.LoggedIn = False
                     myVM.SelectedTabIndex = 0
                 End If
+                End Using
 
             End If
 

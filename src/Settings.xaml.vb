@@ -63,7 +63,7 @@ Public Class Settings
 
     Private Function LogUserIn() As Boolean
         Try
-            Dim client As New Net.Http.HttpClient
+            Using client As New Net.Http.HttpClient
             Dim my_credentials As New Account
 
             my_credentials.grant_type = "password"
@@ -72,7 +72,7 @@ Public Class Settings
             my_credentials.userStatCADDesc = "string"
             my_credentials.userStatOS = "string"
 
-            Dim response As Net.Http.HttpResponseMessage = client.PostAsJsonAsync(Of Account)(SharedCode.mkAPIAddress & "/mk3/accounts", my_credentials).Result
+            Using response As Net.Http.HttpResponseMessage = client.PostAsJsonAsync(Of Account)(SharedCode.mkAPIAddress & "/mk3/accounts", my_credentials).Result
 
             ' Check the response status code
             If response.StatusCode = Net.HttpStatusCode.OK Then
@@ -122,6 +122,8 @@ Public Class Settings
                 SharedCode.SharedVM.SelectedTabIndex = 0
                 _errorMsg.Text = "Error" & vbCrLf & vbCrLf & response.StatusCode.ToString
             End If
+            End Using
+            End Using
 
 
             Return False
