@@ -15,7 +15,6 @@ Public Class AppEventTests
         End Sub
     End Class
 
-    ''' <summary>Job 10.</summary>
     <Fact>
     Public Sub LoadedFamilyKeynotes_BecomeOrphanedOnYes_FamilyDocAndUnlinkedProjectLeftAlone()
         Dim loadInto = Function(doc As Document) As FamilySymbol
@@ -42,7 +41,6 @@ Public Class AppEventTests
         Assert.False(SharedCode.ManRefresh)
     End Sub
 
-    ''' <summary>Job 9.</summary>
     <Fact>
     Public Sub RevitDialogs_AreAnswered_KeynoteDataOnlyWhileDropping()
         Assert.Equal(1, UiApp.RaiseDialogBoxShowing("TaskDialog_External_Resource_Missing_Addins"))
@@ -60,7 +58,7 @@ Public Class AppEventTests
         Assert.Equal(0, UiApp.RaiseDialogBoxShowing("Dialog_Revit_KeynoteData"))
     End Sub
 
-    ''' <summary>Job 6, in a session of its own so the pane can be registered.</summary>
+    ''' <summary>In a session of its own so the pane can be registered.</summary>
     <Fact>
     Public Sub ShowCommand_TogglesThePalettePane()
         Dim session As New Application("Tester")
@@ -76,7 +74,7 @@ Public Class AppEventTests
         Assert.True(pane.IsShown())
     End Sub
 
-    ''' <summary>Issue 7: the keynote server leaves while a document opens and comes back after.</summary>
+    ''' <summary>The keynote server leaves while a document opens and comes back after.</summary>
     <Fact>
     Public Sub DocumentOpening_TakesTheKeynoteServerOut_DocumentOpened_PutsItBack()
         Dim doc = SpecProject("Reopen")
@@ -96,7 +94,7 @@ Public Class AppEventTests
         Assert.Equal(ExternalResourceLoadStatus.Success, reload())
     End Sub
 
-    ''' <summary>Job 15: the add-in's server replaces whatever holds its id, or takes the free id, at the idle after the raise.</summary>
+    ''' <summary>The add-in's server replaces whatever holds its id, or takes the free id, at the idle after the raise.</summary>
     <Fact>
     Public Sub LoadMKServerEvent_PutsTheAddInsServerBack_AtTheNextIdle()
         Dim service = ExternalServiceRegistry.GetService(ExternalServices.BuiltInExternalServices.ExternalResourceService)

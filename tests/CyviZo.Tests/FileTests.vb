@@ -2,8 +2,8 @@ Imports System.IO
 Imports CyviZo
 Imports Xunit
 
-''' <summary>The add-in's own files: tree expand state (job 23), SignalR notices (job 18) and the
-''' credentials file that LogUserIn reads (job 41).</summary>
+''' <summary>The add-in's own files: tree expand state, SignalR notices and the credentials file
+''' that LogUserIn reads.</summary>
 Public Class FileTests
     Inherits HostedTest
 

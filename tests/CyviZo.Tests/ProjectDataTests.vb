@@ -1,7 +1,7 @@
 Imports CyviZo
 Imports Xunit
 
-''' <summary>Job 16's storage: the project's spec identity on ProjectInformation.</summary>
+''' <summary>Where the project's spec identity is stored: on ProjectInformation.</summary>
 Public Class ProjectDataTests
     Inherits HostedTest
 

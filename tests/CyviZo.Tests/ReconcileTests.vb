@@ -2,7 +2,7 @@ Imports Autodesk.Revit.DB
 Imports CyviZo
 Imports Xunit
 
-''' <summary>Job 36: reconcile brings linked elements in line with the current spec.</summary>
+''' <summary>Reconcile brings linked elements in line with the current spec.</summary>
 Public Class ReconcileTests
     Inherits HostedTest
 

@@ -5,8 +5,8 @@ Imports CyviZo
 Imports Newtonsoft.Json
 Imports Xunit
 
-''' <summary>The spec in memory (issue 5), Revit's keynote table served from it (issue 7) and the
-''' audit of elements whose keynote is not in that table (job 35).</summary>
+''' <summary>The spec in memory, Revit's keynote table served from it and the audit of elements
+''' whose keynote is not in that table.</summary>
 Public Class SpecTests
     Inherits HostedTest
 

@@ -7,12 +7,11 @@ Imports Autodesk.Revit.UI
 Imports CyviZo
 Imports Xunit
 
-''' <summary>What ExtApp.OnStartup sets up (jobs 1, 3 and 4) and the support assemblies its resolve
-''' handler loads (job 2). Host.Start placed the address file and the old journals beforehand.</summary>
+''' <summary>What ExtApp.OnStartup sets up and the support assemblies its resolve handler loads.
+''' Host.Start placed the address file and the old journals beforehand.</summary>
 Public Class StartupTests
     Inherits HostedTest
 
-    ''' <summary>Job 1.</summary>
     <Fact>
     Public Sub Startup_RegistersTheKeynoteServer_BothUpdaters_AndTheRibbonCommands()
         Assert.Equal(Result.Succeeded, Started)
@@ -24,7 +23,7 @@ Public Class StartupTests
         Assert.Equal({GetType(ExtCmd_Show).FullName, GetType(ExtCmd_Settings).FullName}, classes)
     End Sub
 
-    ''' <summary>Job 3; the second start, without the file, is Revit starting again.</summary>
+    ''' <summary>The second start, without the file, is Revit starting again.</summary>
     <Fact>
     Public Sub APIServerFile_BecomesTheAddress_WithoutItTheAddressStays()
         Assert.Equal(ApiServerText, SharedCode.mkAPIAddress)
@@ -34,7 +33,6 @@ Public Class StartupTests
         Assert.Equal("http://kept", SharedCode.mkAPIAddress)
     End Sub
 
-    ''' <summary>Job 4.</summary>
     <Fact>
     Public Sub Startup_WritesTheJournalHeader_DeletesJournalsOlderThanSevenDays()
         Assert.StartsWith("Starting Revit " & App.VersionNumber & Environment.NewLine & "=====", File.ReadAllText(SharedCode.journalFile))
@@ -42,7 +40,7 @@ Public Class StartupTests
         Assert.True(File.Exists(OldJournal(7)))
     End Sub
 
-    ''' <summary>Job 2: a support assembly is loaded by its simple name whatever version is asked for.</summary>
+    ''' <summary>A support assembly is loaded by its simple name whatever version is asked for.</summary>
     <Fact>
     Public Sub SupportAssembly_IsLoadedBySimpleName_AnyVersion()
         Dim cwd = Environment.CurrentDirectory

@@ -2,7 +2,7 @@ Imports Autodesk.Revit.DB
 Imports CyviZo
 Imports Xunit
 
-''' <summary>Job 37: the parameter updater OnStartup registers records each keynoted element's clause link.</summary>
+''' <summary>The parameter updater OnStartup registers records each keynoted element's clause link.</summary>
 Public Class UpdaterTests
     Inherits HostedTest
 
