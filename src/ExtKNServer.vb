@@ -69,7 +69,7 @@ Public Class ExtKNServer
     End Function
 
     ''' <summary>
-    ''' MKPalette.2.xaml.vb recognises in-session paths that start with this name and "://".
+    ''' The palette (MKPalette.SpecListAndDetailFilter.vb) recognises in-session paths that start with this name and "://".
     ''' </summary>
     Public Function GetShortName() As String Implements IExternalResourceServer.GetShortName
         Return "MasterKey ver 4"
