@@ -73,7 +73,7 @@ Partial Public Class ExtApp
             AddHandler uiApp.ControlledApplication.DocumentSynchronizedWithCentral, AddressOf Application_DocumentSynchronizedWithCentral
 
             AddHandler uiApp.DialogBoxShowing, AddressOf AppDialogShowing
-            AddHandler uiApp.Idling, AddressOf revitidol
+            AddHandler uiApp.Idling, AddressOf Application_Idling
 
             AddHandler uiApp.ControlledApplication.FamilyLoadedIntoDocument, AddressOf Application_FamilyLoadedIntoDocument
 
@@ -110,7 +110,7 @@ Partial Public Class ExtApp
     ''' The first idle after ProcessedIdle is set clears isKeynoteBeingDropped, so the KeynoteData
     ''' dialog override in AppDialogShowing applies only during a drop.
     ''' </summary>
-    Private Sub revitidol(sender As Object, e As Autodesk.Revit.UI.Events.IdlingEventArgs)
+    Private Sub Application_Idling(sender As Object, e As Autodesk.Revit.UI.Events.IdlingEventArgs)
         If SharedCode.ProcessedIdle = True Then
             Try
                 SharedCode.isKeynoteBeingDropped = False
@@ -123,16 +123,16 @@ Partial Public Class ExtApp
     Public Sub Application_FamilyLoadedIntoDocument(ByVal sender As Object, args As Autodesk.Revit.DB.Events.FamilyLoadedIntoDocumentEventArgs)
 
         Try
-            Dim doc As Document = CType(args, RevitAPIPostDocEventArgs).Document
+            Dim doc As Document = args.Document
 
             ' Only project documents that carry selected-project data are checked. Families loaded
             ' into family documents are ignored.
             If doc.IsFamilyDocument Then Return
 
 
-            Dim Pguid As Cl_SelectedProject = SharedCode.readPGUIDData(doc)
+            Dim selectedProject As Cl_SelectedProject = SharedCode.readPGUIDData(doc)
 
-            If Pguid Is Nothing Then Return
+            If selectedProject Is Nothing Then Return
 
 
             Dim fam As Family = TryCast(doc.GetElement(args.NewFamilyId), Family)
@@ -162,19 +162,19 @@ Partial Public Class ExtApp
                 message = message + key + vbCrLf
             Next
 
-            Dim res As Autodesk.Revit.UI.TaskDialog = New Autodesk.Revit.UI.TaskDialog("MasterKey Warning")
-            res.TitleAutoPrefix = False
-            res.Id = "TaskDialog_MK4_Imported_Keynote"
-            res.MainIcon = Autodesk.Revit.UI.TaskDialogIcon.TaskDialogIconWarning
-            res.MainInstruction = "The loaded Family - " + fam.Name + " contains pre assigned keynote values that are not compatible with the currently selected MasterKey project." + vbCrLf + vbCrLf + "Do you want MasterKey to Orphan these keynotes?"
-            res.CommonButtons = TaskDialogCommonButtons.Yes Or TaskDialogCommonButtons.No
-            res.DefaultButton = TaskDialogResult.Yes
+            Dim dialog As Autodesk.Revit.UI.TaskDialog = New Autodesk.Revit.UI.TaskDialog("MasterKey Warning")
+            dialog.TitleAutoPrefix = False
+            dialog.Id = "TaskDialog_MK4_Imported_Keynote"
+            dialog.MainIcon = Autodesk.Revit.UI.TaskDialogIcon.TaskDialogIconWarning
+            dialog.MainInstruction = "The loaded Family - " + fam.Name + " contains pre assigned keynote values that are not compatible with the currently selected MasterKey project." + vbCrLf + vbCrLf + "Do you want MasterKey to Orphan these keynotes?"
+            dialog.CommonButtons = TaskDialogCommonButtons.Yes Or TaskDialogCommonButtons.No
+            dialog.DefaultButton = TaskDialogResult.Yes
             ' Once the user ticks the box, Revit stops showing this dialog for the id.
-            res.EnableDoNotShowAgain("TaskDialog_MK4_Imported_Keynote", True, "Do not show again.")
+            dialog.EnableDoNotShowAgain("TaskDialog_MK4_Imported_Keynote", True, "Do not show again.")
 
-            res.MainContent = message
+            dialog.MainContent = message
 
-            If res.Show() = TaskDialogResult.Yes Then
+            If dialog.Show() = TaskDialogResult.Yes Then
                 SharedCode.ManRefresh = True
                 Dim orphanTrans As New Transaction(doc, "Orphan Keynotes")
                 orphanTrans.Start()
@@ -211,9 +211,9 @@ Partial Public Class ExtApp
             End If
             ' Only the simple name is used, so version and public key are ignored and whatever DLL
             ' of that name is in the folder gets loaded.
-            Dim thisAssembly As String = New AssemblyName(args.Name).Name
+            Dim requestedName As String = New AssemblyName(args.Name).Name
 
-            Dim objFileName As String = "C:\Program Files\Dortedex\MasterkeyVer3\2025\Support\" + thisAssembly + ".dll"
+            Dim objFileName As String = "C:\Program Files\Dortedex\MasterkeyVer3\2025\Support\" + requestedName + ".dll"
 
             If File.Exists(objFileName) Then Return Assembly.LoadFrom(objFileName)
         Catch ex As Exception
@@ -226,16 +226,16 @@ Partial Public Class ExtApp
 
         ' Command ids are looked up by their internal names. All four bindings share one Try, so a
         ' failure on one skips the bindings after it.
-        Dim delegate1Id As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_ELEMENT")
-        Dim delegate2Id As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_MATERIAL")
-        Dim delegate3Id As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_USER")
+        Dim elementKeynoteId As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_ELEMENT")
+        Dim materialKeynoteId As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_MATERIAL")
+        Dim userKeynoteId As RevitCommandId = RevitCommandId.LookupCommandId("ID_KEYNOTE_USER")
 
         Dim settingsID As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.KeynotingSettings)
 
         Try
-            AddHandler uiApp.CreateAddInCommandBinding(delegate1Id).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
-            AddHandler uiApp.CreateAddInCommandBinding(delegate2Id).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
-            AddHandler uiApp.CreateAddInCommandBinding(delegate3Id).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
+            AddHandler uiApp.CreateAddInCommandBinding(elementKeynoteId).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
+            AddHandler uiApp.CreateAddInCommandBinding(materialKeynoteId).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
+            AddHandler uiApp.CreateAddInCommandBinding(userKeynoteId).BeforeExecuted, AddressOf Application_KeynoteBindingBeforeExecute
             AddHandler uiApp.CreateAddInCommandBinding(settingsID).BeforeExecuted, AddressOf Application_KeynoteSettingsDiaBeforeExecuted
 
         Catch ex As Exception
@@ -249,8 +249,8 @@ Partial Public Class ExtApp
     ''' </summary>
     Public Sub Application_KeynoteSettingsDiaBeforeExecuted(sender As Object, args As BeforeExecutedEventArgs)
 
-        Dim issuesData As KeynoteTable = KeynoteTable.GetKeynoteTable(args.ActiveDocument)
-        Dim path As ExternalResourceReference = issuesData.GetExternalResourceReference(ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable)
+        Dim knTable As KeynoteTable = KeynoteTable.GetKeynoteTable(args.ActiveDocument)
+        Dim tableRef As ExternalResourceReference = knTable.GetExternalResourceReference(ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable)
     End Sub
 
     Public Sub Application_KeynoteBindingCanExecute(ByVal sender As Object, ByVal args As Autodesk.Revit.UI.Events.CanExecuteEventArgs)
@@ -275,18 +275,18 @@ Partial Public Class ExtApp
     ''' continuation.
     ''' </summary>
     Public Async Sub Application_DocumentSynchronizedWithCentral(sender As Object, args As Autodesk.Revit.DB.Events.DocumentSynchronizedWithCentralEventArgs)
-        Dim doc As Document = CType(args, RevitAPIPostDocEventArgs).Document
+        Dim doc As Document = args.Document
 
         Dim VM As VM_Main = SharedCode.SharedVM
 
         If VM IsNot Nothing Then
             SharedCode.SharedVM.PBarVisibility = System.Windows.Visibility.Visible
-            Dim pGuid As Cl_SelectedProject = SharedCode.readPGUIDData(doc)
+            Dim selectedProject As Cl_SelectedProject = SharedCode.readPGUIDData(doc)
 
-            If pGuid IsNot Nothing Then
+            If selectedProject IsNot Nothing Then
                 ' The cached spec is used only when a cache file named after the project GUID
                 ' already exists.
-                If SharedCode.readFromCache(pGuid.ProjectGUID + ".json") IsNot Nothing Then
+                If SharedCode.readFromCache(selectedProject.ProjectGUID + ".json") IsNot Nothing Then
                     SharedCode.SharedVM.UseCache = True
                 Else
                     SharedCode.SharedVM.UseCache = False
@@ -327,8 +327,7 @@ Partial Public Class ExtApp
     Private Function BmpImageSource(ByVal embeddedPath As String) As System.Windows.Media.ImageSource
         Dim stream As Stream = Me.[GetType]().Assembly.GetManifestResourceStream(embeddedPath)
         Dim decoder As System.Windows.Media.Imaging.BitmapDecoder = New System.Windows.Media.Imaging.PngBitmapDecoder(stream, System.Windows.Media.Imaging.BitmapCreateOptions.PreservePixelFormat, System.Windows.Media.Imaging.BitmapCacheOption.Default)
-        Dim result As System.Windows.Media.ImageSource = decoder.Frames(0)
-        Return result
+        Return decoder.Frames(0)
     End Function
 
     ''' <summary>
@@ -386,7 +385,7 @@ Partial Public Class ExtApp
         ' Journals are named by day of year, so this cutoff keeps about a week of files. On day 40
         ' the cutoff is 33: Journal_32.txt is deleted and Journal_33 through Journal_40 are kept.
         ' On days 1 to 7 the cutoff is zero or below, so nothing is deleted.
-        Dim listOfDaysPrevDays As Integer = DateTime.Today.DayOfYear - 7
+        Dim cutoffDay As Integer = DateTime.Today.DayOfYear - 7
         Dim TheDir As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\MasterKey\Journals")
         Dim FileList As System.IO.FileInfo() = TheDir.GetFiles()
         Dim fInfo As System.IO.FileInfo
@@ -396,7 +395,7 @@ Partial Public Class ExtApp
             ' Every file in this folder must be named Journal_<number>.txt. Any other name makes
             ' Convert.ToInt32 throw, and since this loop has no Try, the exception reaches
             ' OnStartup, which returns Failed.
-            If Convert.ToInt32(Path.GetFileName(fInfo.FullName).Replace(".txt", "").Replace("Journal_", "")) < listOfDaysPrevDays Then
+            If Convert.ToInt32(Path.GetFileName(fInfo.FullName).Replace(".txt", "").Replace("Journal_", "")) < cutoffDay Then
                 FilesToDelete.Add(fInfo.FullName)
             End If
         Next

@@ -9,7 +9,7 @@ Public Class ExtKNServer
     Implements IExternalResourceServer
 
     ''' <summary>
-    ''' The id that ExtEvent_ChangeSpec.changeResource2 browses.
+    ''' The id that ExtEvent_ChangeSpec.changeResource browses.
     ''' </summary>
     Private Shared ReadOnly ServerId As New Guid("c0de18ec-d48b-4db5-9403-c3362db09fe9")
 
@@ -98,13 +98,13 @@ Public Class ExtKNServer
     Public Sub LoadResource(loadRequestId As Guid, resourceType As ExternalResourceType, resourceReference As ExternalResourceReference, loadContext As ExternalResourceLoadContext, loadContent As ExternalResourceLoadContent) Implements IExternalResourceServer.LoadResource
         loadContent.LoadStatus = ExternalResourceLoadStatus.Failure
         If Not SupportsExternalResourceType(resourceType) Then Return
-        Dim kdrlc As KeyBasedTreeEntriesLoadContent = TryCast(loadContent, KeyBasedTreeEntriesLoadContent)
-        If kdrlc Is Nothing Then Return
+        Dim entriesContent As KeyBasedTreeEntriesLoadContent = TryCast(loadContent, KeyBasedTreeEntriesLoadContent)
+        If entriesContent Is Nothing Then Return
         Dim key As String = Nothing
         If Not resourceReference.GetReferenceInformation().TryGetValue("DBKey", key) Then Return
-        kdrlc.Reset()
-        KeynotesDatabase.LoadKeynoteEntries(key, kdrlc)
-        kdrlc.BuildEntries()
+        entriesContent.Reset()
+        KeynotesDatabase.LoadKeynoteEntries(key, entriesContent)
+        entriesContent.BuildEntries()
         loadContent.Version = KeynotesDatabase.CurrentVersion
         loadContent.LoadStatus = ExternalResourceLoadStatus.Success
     End Sub

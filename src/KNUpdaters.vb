@@ -21,8 +21,8 @@ Class KNTagsUpdater
                 Dim KNNode As NodeData_SpecDetail = DirectCast(DraggedDropedNode.Content, NodeData_SpecDetail)
                 ' Family documents are skipped in both branches.
                 If doc.IsFamilyDocument() = False Then
-                    Dim collector As ICollection(Of ElementId) = data.GetAddedElementIds
-                    For Each id As ElementId In collector
+                    Dim addedIds As ICollection(Of ElementId) = data.GetAddedElementIds
+                    For Each id As ElementId In addedIds
                         Dim elem As Element = doc.GetElement(id)
                         Dim t As Transaction = New Transaction(doc, "Set Keynote")
                         Try
@@ -179,8 +179,8 @@ Class KNTagsUpdater
                 ' No dragged node, so existing keynote values are left as they are and only the
                 ' identity is recorded.
                 If doc.IsFamilyDocument() = False Then
-                    Dim collector As ICollection(Of ElementId) = data.GetAddedElementIds
-                    For Each id As ElementId In collector
+                    Dim addedIds As ICollection(Of ElementId) = data.GetAddedElementIds
+                    For Each id As ElementId In addedIds
                         Dim param As Parameter = Nothing
                         param = doc.GetElement(id).Parameter(BuiltInParameter.KEY_SOURCE_PARAM)
                         If param IsNot Nothing Then
@@ -266,8 +266,8 @@ Class KNParmUpdater
                 Exit Sub
             End If
             Dim doc As Document = data.GetDocument()
-            Dim collector As ICollection(Of ElementId) = data.GetModifiedElementIds()
-            For Each id As ElementId In collector
+            Dim modifiedIds As ICollection(Of ElementId) = data.GetModifiedElementIds()
+            For Each id As ElementId In modifiedIds
                 Dim elem As Element = doc.GetElement(id)
                 Dim param1 As Parameter = elem.Parameter(BuiltInParameter.KEYNOTE_PARAM)
                 If Not param1 Is Nothing Then

@@ -30,12 +30,12 @@ Friend NotInheritable Class KeynotesDatabase
     ' Retrieve keynote entries that compells the provided key
     ' The parameter key indicates keynote table KeyBasedTreeEntriesLoadContent object
     ' ByRef is used for the perfrommance reasons to avoid copy of the entire dataset
-    Public Shared Sub LoadKeynoteEntries(ByVal key As String, ByRef kdrlc As KeyBasedTreeEntriesLoadContent)
+    Public Shared Sub LoadKeynoteEntries(ByVal key As String, ByRef entriesContent As KeyBasedTreeEntriesLoadContent)
         Try
             If Not IsValidDBKey(key) Then
                 Throw New ArgumentOutOfRangeException("key", key, "The specified key cannot be found in the database")
             End If
-            If kdrlc Is Nothing Then Throw New ArgumentNullException("kdrlc")
+            If entriesContent Is Nothing Then Throw New ArgumentNullException("entriesContent")
             ' Records with status "DuplicateWS" or marked deleted never reach the table. A parent
             ' of "Root" makes a top-level entry, and any other parent nests the entry under it.
             For Each rec As cl_kn_NextGenDoc In kn_NextGenDoc
@@ -45,9 +45,9 @@ Friend NotInheritable Class KeynotesDatabase
                     If rec.KeynoteStatus <> "DuplicateWS" Then
                         If rec.KeynoteDeleted = True Then Continue For
                         If rec.KeynoteParant = "Root" Then
-                            kdrlc.AddEntry(New KeynoteEntry(rec.KeynoteNo, rec.KeynoteText))
+                            entriesContent.AddEntry(New KeynoteEntry(rec.KeynoteNo, rec.KeynoteText))
                         Else
-                            kdrlc.AddEntry(New KeynoteEntry(rec.KeynoteNo, rec.KeynoteParant, rec.KeynoteText))
+                            entriesContent.AddEntry(New KeynoteEntry(rec.KeynoteNo, rec.KeynoteParant, rec.KeynoteText))
                         End If
                     Else
                         Continue For

@@ -465,7 +465,7 @@ Partial Public Class MKPalette
         Try
             DraggedDropedNode = e.DraggingNodes.FirstOrDefault
 
-            Dim myDropEvent = New IDropEvent
+            Dim myDropEvent = New KeynoteDropHandler
             If Keyboard.IsKeyDown(Key.LeftShift) Then
                 myDropEvent.ShortKeynoteMode = True
             End If

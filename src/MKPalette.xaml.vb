@@ -82,7 +82,7 @@ Partial Public Class MKPalette
             AddHandler SharedCode.SharedUIApplication.Application.DocumentOpened, AddressOf Application_DocumentOpened
             AddHandler SharedCode.SharedUIApplication.Application.DocumentClosing, AddressOf Application_DocumentClosing
 
-            AddHandler SharedCode.SharedUIApplication.Idling, AddressOf revitidol
+            AddHandler SharedCode.SharedUIApplication.Idling, AddressOf Application_Idling
 
 
             ' SharedCode.SharedVM is not assigned yet at this point, so the dark mode flag is set
@@ -233,7 +233,7 @@ Partial Public Class MKPalette
         End If
     End Sub
 
-    Private Sub revitidol(sender As Object, e As Autodesk.Revit.UI.Events.IdlingEventArgs)
+    Private Sub Application_Idling(sender As Object, e As Autodesk.Revit.UI.Events.IdlingEventArgs)
 
         ' The work below runs once per processed action. The flag is cleared so that later idle
         ' ticks do nothing until ProcessedIdle is set again.

@@ -252,7 +252,7 @@ Module SharedCode
 
     ''' <summary>
     ''' Checks only the ProjectInformation element. Non-workshared models always allow editing. In a
-    ''' workshared model, checkout status 1 shows an error naming the owner and returns False.
+    ''' workshared model, a checkout status of OwnedByOtherUser shows an error naming the owner and returns False.
     ''' </summary>
     Public Function doYouHavePermissiontoEditPInfo() As Boolean
 
@@ -260,7 +260,7 @@ Module SharedCode
 
             Dim pInfo = SharedUIApplication.ActiveUIDocument.Document.ProjectInformation
             Dim UserName As String = ""
-            If WorksharingUtils.GetCheckoutStatus(SharedUIApplication.ActiveUIDocument.Document, pInfo.Id, UserName) = 1 Then
+            If WorksharingUtils.GetCheckoutStatus(SharedUIApplication.ActiveUIDocument.Document, pInfo.Id, UserName) = CheckoutStatus.OwnedByOtherUser Then
 
                 'The element is editable by others (Owned by others)
                 System.Windows.Forms.MessageBox.Show("You currently do not have permission to edit parts of MasterKey keynotes. User " & UserName & " current owns these items and they must 'save to central' to release the keynotes before you are able to edit them.", "Permission Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -348,11 +348,11 @@ Module SharedCode
                                 Try
 
                                     ' Username is filled by reference with the name Revit reports.
-                                    ' It is kept only when the status is 1, the case
+                                    ' It is kept only when the status is OwnedByOtherUser, the case
                                     ' doYouHavePermissiontoEditPInfo reports as owned by another
                                     ' user. Any other status replaces it with the current user,
                                     ' and an exception leaves it empty.
-                                    If WorksharingUtils.GetCheckoutStatus(SharedUIApplication.ActiveUIDocument.Document, elem.Id, Username) <> 1 Then
+                                    If WorksharingUtils.GetCheckoutStatus(SharedUIApplication.ActiveUIDocument.Document, elem.Id, Username) <> CheckoutStatus.OwnedByOtherUser Then
                                         'The element is editable by the current user
                                         Username = SharedUIApplication.Application.Username
                                     End If
@@ -753,7 +753,7 @@ canceledit:
                         Else
                             Try
 
-                                If WorksharingUtils.GetCheckoutStatus(rvtDoc, elem.Id, Username) <> 1 Then
+                                If WorksharingUtils.GetCheckoutStatus(rvtDoc, elem.Id, Username) <> CheckoutStatus.OwnedByOtherUser Then
                                     'The element is editable by the current user
                                     Username = rvtDoc.Application.Username
                                 End If
@@ -895,7 +895,7 @@ canceledit:
                 For Each RevitMKElement In RevitMKElements
                     ' Only elements whose OwnerName equals the current Revit user are reconciled.
                     ' The collectors set OwnerName to the current user unless the checkout status
-                    ' is 1, and leave it empty if the status check throws, so those elements are
+                    ' is OwnedByOtherUser, and leave it empty if the status check throws, so those elements are
                     ' skipped here.
                     If RevitMKElement.OwnerName = doc.Application.Username Then
                         ' Linking is by clause GUID, not keynote number, so renumbered clauses are
@@ -1077,19 +1077,19 @@ canceledit:
                                         ' in clause text alone does not refresh the stored
                                         ' KeynoteText.
                                         If currentKN <> newKN Then
-                                            Dim korgNew As String = kn_ng.KeynoteNo
+                                            Dim knToWrite As String = kn_ng.KeynoteNo
                                             ' The trailing dot follows the number stored in the
                                             ' entity, not the parameter value. Example: stored
                                             ' "20.10.30.", specification now "20.10.40", so
                                             ' "20.10.40." is written.
                                             If RevitMKElement.KeynoteNo.EndsWith(".") Then
-                                                korgNew = newKN & "."
+                                                knToWrite = newKN & "."
                                             End If
 
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.ALL_MODEL_KEYNOTE).Set(knToWrite)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()
@@ -1097,7 +1097,7 @@ canceledit:
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_TYPE).Set(knToWrite)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()
@@ -1105,17 +1105,17 @@ canceledit:
 
                                             Try
                                                 superTrans.Start()
-                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set(korgNew)
+                                                revitElement.Parameter(BuiltInParameter.SPECIFICATION_ID_ELEM_INST).Set(knToWrite)
                                                 superTrans.Commit()
                                             Catch ex As Exception
                                                 superTrans.RollBack()
                                             End Try
 
                                             superTrans.Start()
-                                            writeElementGUIDData(kn_ng.KeynoteParant, kn_ng.KeynoteGUID, revitElement, korgNew, kn_ng.KeynoteText)
+                                            writeElementGUIDData(kn_ng.KeynoteParant, kn_ng.KeynoteGUID, revitElement, knToWrite, kn_ng.KeynoteText)
                                             superTrans.Commit()
 
-                                            RevitMKElement.KeynoteNo = korgNew
+                                            RevitMKElement.KeynoteNo = knToWrite
                                         End If
                                     Catch ex As Exception
                                         Logger(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString)
@@ -1224,7 +1224,7 @@ canceledit:
                     Else
                         Try
 
-                            If WorksharingUtils.GetCheckoutStatus(doc, elem.Id, Username) <> 1 Then
+                            If WorksharingUtils.GetCheckoutStatus(doc, elem.Id, Username) <> CheckoutStatus.OwnedByOtherUser Then
                                 'The element is editable by the current user
                                 Username = doc.Application.Username
                             End If

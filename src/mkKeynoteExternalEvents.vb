@@ -71,7 +71,7 @@ Public Class ExtEvent_ChangeSpec
         SharedCode.SharedVM.PBarVisibility = Visibility.Visible
 
         SharedCode.ManRefresh = True
-        changeResource2(app.ActiveUIDocument.Document)
+        changeResource(app.ActiveUIDocument.Document)
 
         SharedCode.RevitMKElements.Clear()
         ' Fresh list of model elements carrying this schema, gathered after the reload.
@@ -82,10 +82,10 @@ Public Class ExtEvent_ChangeSpec
         ' each element is its own undo step.
         Using t As New Transaction(app.ActiveUIDocument.Document, "Orphan Elements")
 
-            For Each mkelements As cl_ExistingRevitElements In SharedCode.RevitMKElements
+            For Each mkElement As cl_ExistingRevitElements In SharedCode.RevitMKElements
                 ' Only elements whose stored owner matches the current Revit user are changed.
-                If mkelements.OwnerName = app.ActiveUIDocument.Document.Application.Username Then
-                    orphanElements(mkelements, t, app.ActiveUIDocument.Document)
+                If mkElement.OwnerName = app.ActiveUIDocument.Document.Application.Username Then
+                    orphanElements(mkElement, t, app.ActiveUIDocument.Document)
                 End If
             Next
         End Using
@@ -101,14 +101,14 @@ Public Class ExtEvent_ChangeSpec
         SharedCode.SharedVM.PBarVisibility = Visibility.Hidden
         _isCompleted = True
     End Sub
-    Private Sub orphanElements(ByVal mkelements As cl_ExistingRevitElements, t As Transaction, doc As Document)
+    Private Sub orphanElements(ByVal mkElement As cl_ExistingRevitElements, t As Transaction, doc As Document)
         Try
-            Dim elem As Element = doc.GetElement(mkelements.ElementID)
+            Dim elem As Element = doc.GetElement(mkElement.ElementID)
 
             Dim keyNo As String = "Orphaned"
             ' A number is taken only when exactly one clause matches. With no match or duplicates,
             ' the keynote is set to "Orphaned".
-            Dim queryDocs = From vp As cl_kn_NextGenDoc In SharedCode.kn_NextGenDoc Where vp.KeynoteGUID = mkelements.KeynoteClauseGUID Select vp
+            Dim queryDocs = From vp As cl_kn_NextGenDoc In SharedCode.kn_NextGenDoc Where vp.KeynoteGUID = mkElement.KeynoteClauseGUID Select vp
             If queryDocs.Count = 1 Then
                 keyNo = queryDocs.FirstOrDefault.KeynoteNo
             End If
@@ -153,16 +153,16 @@ Public Class ExtEvent_ChangeSpec
             MsgBox(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString, MsgBoxStyle.ApplicationModal)
         End Try
     End Sub
-    Private Sub changeResource2(ByVal doc As Autodesk.Revit.DB.Document)
+    Private Sub changeResource(ByVal doc As Autodesk.Revit.DB.Document)
         Dim Keynote_table As KeyBasedTreeEntryTable = KeynoteTable.GetKeynoteTable(doc)
         Dim table As KeyBasedTreeEntryTable = Nothing
         Dim results As KeyBasedTreeEntriesLoadResults = New KeyBasedTreeEntriesLoadResults()
         Dim ProjectKey As String
 
-        Dim externalFileType As ExternalResourceMatchOptions = New Autodesk.Revit.DB.ExternalResourceMatchOptions(ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable)
+        Dim matchOptions As ExternalResourceMatchOptions = New Autodesk.Revit.DB.ExternalResourceMatchOptions(ExternalResourceTypes.BuiltInExternalResourceTypes.KeynoteTable)
 
         ' Browses the root "/" of the server with this id, keynote tables only.
-        Dim extResourceBrowserData As ExternalResourceBrowserData = New Autodesk.Revit.DB.ExternalResourceBrowserData(doc, New Guid("c0de18ec-d48b-4db5-9403-c3362db09fe9"), "/", externalFileType)
+        Dim extResourceBrowserData As ExternalResourceBrowserData = New Autodesk.Revit.DB.ExternalResourceBrowserData(doc, New Guid("c0de18ec-d48b-4db5-9403-c3362db09fe9"), "/", matchOptions)
 
 
         Dim metaData As Dictionary(Of String, String) = New Dictionary(Of String, String)()

@@ -3,7 +3,7 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Events
 Imports Syncfusion.UI.Xaml.TreeView.Engine
-Public Class IDropEvent
+Public Class KeynoteDropHandler
     Implements IDropHandler
     Public user As Boolean = False
     Public editMode As Boolean = False
