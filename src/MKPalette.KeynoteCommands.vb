@@ -234,7 +234,6 @@ Partial Public Class MKPalette
                 ' A new keynote is added only under a clause. Any other parent type is ignored
                 ' silently.
                 If rObj.GetType = GetType(CyviZo.NS_SpecData.Claus) Then
-                    Dim rObjClause As NS_SpecData.Claus = rObj
                     Dim openDialog2 As New EditKeynote
                     Dim editData = New EditKeynoteData With {
                         .isCustomKN = False,
@@ -433,9 +432,9 @@ Partial Public Class MKPalette
         Try
             ' A selected item that is not NodeData_NZStandards, or no selection at all, ends in
             ' the Catch. The click is then marked handled and nothing opens.
-            Dim selectedItema As NodeData_NZStandards = CType(CType(sender, SfTreeView).SelectedItem, NodeData_NZStandards)
-            If selectedItema.Url IsNot Nothing Then
-                SharedCode.RunProcess(selectedItema.Url)
+            Dim selectedItem As NodeData_NZStandards = CType(CType(sender, SfTreeView).SelectedItem, NodeData_NZStandards)
+            If selectedItem.Url IsNot Nothing Then
+                SharedCode.RunProcess(selectedItem.Url)
             Else
                 ' Items without a link consume the double-click so it does nothing else.
                 e.Handled = True

@@ -19,9 +19,9 @@ Partial Public Class MKPalette
     Implements IDockablePaneProvider
 
     Private Async Sub Button_Click_Login(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim myVMTest = Me.FindResource("MyViewModelInstance")
-        If myVMTest IsNot Nothing Then
-            Dim myVM As VM_Main = TryCast(myVMTest, VM_Main)
+        Dim vmResource = Me.FindResource("MyViewModelInstance")
+        If vmResource IsNot Nothing Then
+            Dim myVM As VM_Main = TryCast(vmResource, VM_Main)
             If myVM IsNot Nothing Then
                 myVM.LoggedIn = False
                 Using client As HttpClient = New HttpClient()
@@ -170,9 +170,9 @@ Partial Public Class MKPalette
             SharedCode.Logger(ex.Message)
         End Try
         Try
-            Dim myVMTest = Me.FindResource("MyViewModelInstance")
-            If myVMTest IsNot Nothing Then
-                Dim myVM As VM_Main = TryCast(myVMTest, VM_Main)
+            Dim vmResource = Me.FindResource("MyViewModelInstance")
+            If vmResource IsNot Nothing Then
+                Dim myVM As VM_Main = TryCast(vmResource, VM_Main)
                 If myVM IsNot Nothing Then
                     If myVM.LoggedIn = True Then
                         If args.Document.IsFamilyDocument Then
@@ -181,8 +181,8 @@ Partial Public Class MKPalette
                         Else
                             If args.PreviousActiveView Is Nothing OrElse args.PreviousActiveView.Document.PathName <> args.Document.PathName Then
                                 'Export snap file
-                                Dim clsMKJsonUtils As New MKJsonUtils()
-                                clsMKJsonUtils.ExportSnapFile(SharedCode.SharedVM.SelectedSpecGUID)
+                                Dim jsonUtils As New MKJsonUtils()
+                                jsonUtils.ExportSnapFile(SharedCode.SharedVM.SelectedSpecGUID)
                                 'End export snap file
                                 'check for saved project guid
                                 Dim currentSPecProject As Cl_SelectedProject = SharedCode.readPGUIDData(args.Document)

@@ -135,8 +135,8 @@ Partial Public Class MKPalette
 
                     ' The permission check runs before any prompt or change, and refusal ends
                     ' without effect.
-                    Dim mymod = doYouHavePermissiontoEditPInfo()
-                    If Not mymod Then
+                    Dim hasPermission = doYouHavePermissiontoEditPInfo()
+                    If Not hasPermission Then
                         Exit Sub
                     End If
 
@@ -194,7 +194,7 @@ Partial Public Class MKPalette
 
 
         If e.NewValue Is Nothing Then
-            tokenList.Clear()
+            tokenListSpecDetail.Clear()
             Dim myViewModel As Object = FindResource("MyViewModelInstance")
             If myViewModel IsNot Nothing Then
                 TryCast(myViewModel, VM_Main).MkNodeInfo_SpecDetail = TryCast(myViewModel, VM_Main).MkNodeInfo_SpecDetailUnFiltered
@@ -207,12 +207,12 @@ Partial Public Class MKPalette
         Try
             ' Only the first added or removed token of each event is applied. When either
             ' collection is empty, Item(0) throws and the Try skips that step.
-            tokenList.Add(e.AddedTokens.Item(0).ToString.ToLower)
+            tokenListSpecDetail.Add(e.AddedTokens.Item(0).ToString.ToLower)
         Catch ex As Exception
 
         End Try
         Try
-            tokenList.Remove(e.RemovedTokens.Item(0).ToString.ToLower)
+            tokenListSpecDetail.Remove(e.RemovedTokens.Item(0).ToString.ToLower)
         Catch ex As Exception
 
         End Try
@@ -229,9 +229,9 @@ Partial Public Class MKPalette
 
             myViewModel2.MkNodeInfo_SpecDetail = myViewModel2.MkNodeInfo_SpecDetailUnFiltered
 
-            If tokenList.Count > 0 Then
+            If tokenListSpecDetail.Count > 0 Then
 
-                For Each tItm In tokenList
+                For Each tItm In tokenListSpecDetail
                     Dim newFilteredNodes As New List(Of NodeData_SpecDetail)
                     Dim newFilteredNodesAll As New List(Of NodeData_SpecDetail)
                     For Each uItm In myViewModel2.MkNodeInfo_SpecDetail
@@ -265,23 +265,23 @@ Partial Public Class MKPalette
                             ' A matched node is kept only when its parent number is found among
                             ' the nodes already visited. Matched nodes with no pNodeNumber are
                             ' dropped as well.
-                            Dim m = (From n In newFilteredNodesAll Where parentNumber = n.Number).FirstOrDefault
+                            Dim parentMatch = (From n In newFilteredNodesAll Where parentNumber = n.Number).FirstOrDefault
 
-                            If m IsNot Nothing Then
+                            If parentMatch IsNot Nothing Then
                                 ' An existing parent copy in the result is reused, so siblings
                                 ' matching the same token group under one parent.
-                                Dim f As NodeData_SpecDetail = getParentSpecDetailNode(m.Number, MkNodeInfo_SpecDetail)
+                                Dim parentCopy As NodeData_SpecDetail = getParentSpecDetailNode(parentMatch.Number, MkNodeInfo_SpecDetail)
 
-                                If f Is Nothing Then
-                                    Dim newNode = New NodeData_SpecDetail With {.Number = m.Number, .Title = m.Title, .pNodeNumber = m.pNodeNumber, .SubNodes = New ObservableCollection(Of NodeData_SpecDetail)}
+                                If parentCopy Is Nothing Then
+                                    Dim newNode = New NodeData_SpecDetail With {.Number = parentMatch.Number, .Title = parentMatch.Title, .pNodeNumber = parentMatch.pNodeNumber, .SubNodes = New ObservableCollection(Of NodeData_SpecDetail)}
                                     newNode.SubNodes.Add(itm)
                                     MkNodeInfo_SpecDetail.Add(newNode)
                                 Else
-                                    If f.SubNodes Is Nothing Then
-                                        f.SubNodes = New ObservableCollection(Of NodeData_SpecDetail)
-                                        f.SubNodes.Add(itm)
+                                    If parentCopy.SubNodes Is Nothing Then
+                                        parentCopy.SubNodes = New ObservableCollection(Of NodeData_SpecDetail)
+                                        parentCopy.SubNodes.Add(itm)
                                     Else
-                                        f.SubNodes.Add(itm)
+                                        parentCopy.SubNodes.Add(itm)
                                     End If
                                 End If
                             End If

@@ -258,8 +258,7 @@ Partial Public Class MKPalette
                         System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + "\Dortedex\MK3\webView2Data")
                     Await webview1.EnsureCoreWebView2Async(env)
 
-                    Dim uri As New uri("http://mobile.example/mobile2")
-                    webview1.Source = uri
+                    webview1.Source = New Uri("http://mobile.example/mobile2")
                     webview1.CoreWebView2.Settings.AreDevToolsEnabled = False
                     _webBrowserInitialized = True
                 End If
@@ -280,8 +279,7 @@ Partial Public Class MKPalette
                         System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + "\Dortedex\MK3\webView2Data")
                     Await webview2.EnsureCoreWebView2Async(env)
 
-                    Dim uri As New uri("https://bim.dortedex.co.nz/schema-browser/nze")
-                    webview2.Source = uri
+                    webview2.Source = New Uri("https://bim.dortedex.co.nz/schema-browser/nze")
                     webview2.CoreWebView2.Settings.AreDevToolsEnabled = False
 
                     ' This hides the scrollbars on the page's root element, once each page

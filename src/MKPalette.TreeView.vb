@@ -39,7 +39,7 @@ Partial Public Class MKPalette
 
         Try
 
-            Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+            Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
             If x IsNot Nothing Then
 
                 Dim objVM_Main As VM_Main = TryCast(x, VM_Main)
@@ -101,21 +101,21 @@ Partial Public Class MKPalette
                             Else
 
                                 'when a search term matches a node (or SubNode) this function searchs for its parent In the TreeView.
-                                Dim TopLvlParentNode As NodeData_SpecSummary = (From i In flatListOfNodes Where i.Id = n.ParentNode).FirstOrDefault
-                                If TopLvlParentNode IsNot Nothing Then
+                                Dim directParentNode As NodeData_SpecSummary = (From i In flatListOfNodes Where i.Id = n.ParentNode).FirstOrDefault
+                                If directParentNode IsNot Nothing Then
 
                                     'If the search terms matches a 'Level 3 - Title1' node (i.e. 03 06 00 - Moisture Protection) then search the "finalFilteredNodes" to see if the 'Parent' of the search term has already been added.   If so, then add the
                                     'search term node to that parent
 
                                     'This sub search finalFilteredNodes to see if the parent or parent's parent (to determine if this 'Level 3 - Title1' node's parent is the 'Level 2 - Division' or 'Level 1 - Section' node's parent]
-                                    Dim tempFilteredParent As NodeData_SpecSummary = getParentNode(TopLvlParentNode.Id, finalFilteredNodes)
+                                    Dim tempFilteredParent As NodeData_SpecSummary = getParentNode(directParentNode.Id, finalFilteredNodes)
                                     ' getParentNode looks only four levels deep into the result,
                                     ' so an ancestor sitting deeper than that counts as absent
                                     ' here.
                                     If tempFilteredParent Is Nothing Then
 
                                         'If the parent is not already in "finalFilteredNodes", create it and include search term node as it's sub node.
-                                        Dim tempFilteredParentToAppend As New NodeData_SpecSummary With {.Id = TopLvlParentNode.Id, .Title = TopLvlParentNode.Title, .ParentNode = TopLvlParentNode.ParentNode, .MkData = TopLvlParentNode.MkData, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary), .Level = TopLvlParentNode.Level}    'the tempFilteredParentToAppend is either the highest parent such as Level 3 or is Level 2 or Level 1.    It depends.   And sub nodes could be title1 or title2 or the text node
+                                        Dim tempFilteredParentToAppend As New NodeData_SpecSummary With {.Id = directParentNode.Id, .Title = directParentNode.Title, .ParentNode = directParentNode.ParentNode, .MkData = directParentNode.MkData, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary), .Level = directParentNode.Level}    'the tempFilteredParentToAppend is either the highest parent such as Level 3 or is Level 2 or Level 1.    It depends.   And sub nodes could be title1 or title2 or the text node
 
                                         tempFilteredParentToAppend.SubNodes.Add(n)   'Append the search term node as a sub node.   We always add the sub node to it's parent
 
@@ -204,7 +204,7 @@ Partial Public Class MKPalette
             ' Any failure while filtering puts the full snapshot back so the palette is not left
             ' with a partial tree. If the failure came before the snapshot existed, the tree is
             ' left as it was.
-            Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+            Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
             If x IsNot Nothing Then
                 Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
                 If MkViewModel.MkNodeInfo_SpecSummaryUnFiltered IsNot Nothing Then
@@ -475,7 +475,7 @@ Partial Public Class MKPalette
         'Below code either closes the menu from opening or does nothing
         'The Menu is written in XAML.   The bindings these menu items use to determine When Or When Not to be visible, the value of these properties are set here
 
-        Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+        Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
         ' Each branch below sets all three flags because they live on the shared view model and
         ' would otherwise keep the values from the last node opened. The XAML collapses any item
         ' whose flag is False; Add Keynote has no flag and always shows.
@@ -498,7 +498,6 @@ Partial Public Class MKPalette
                 MkViewModel.RMC_Reinstate = False
 
             ElseIf nodeData.MkRawNodeData.GetType = GetType(NS_SpecData.Keynotes) Then
-                Dim debugNodeData As NS_SpecData.Keynotes = CType(nodeData.MkRawNodeData, NS_SpecData.Keynotes)
 
                 If nodeData.IsSoftDeleted = True Then
                     'show "Reinstate Keynote"
@@ -515,7 +514,6 @@ Partial Public Class MKPalette
                 End If
 
             ElseIf nodeData.MkRawNodeData.GetType = GetType(NS_SpecData.Keynotes_Custom) Then
-                Dim debugNodeData As NS_SpecData.Keynotes_Custom = CType(nodeData.MkRawNodeData, NS_SpecData.Keynotes_Custom)
 
                 If nodeData.IsSoftDeleted = True Then
                     'show "Reinstate Keynote"
@@ -542,7 +540,7 @@ Partial Public Class MKPalette
     End Sub
 
     Private Sub Btn_Link_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
-        Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+        Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
         If x IsNot Nothing Then
             Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
             MkViewModel.IsUpToDate = False
@@ -643,8 +641,8 @@ Partial Public Class MKPalette
 #End Region
 
     Private Sub BarButtonItem_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
-        'User wants to access Post data dic
-        Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+        'User picks element keynotes
+        Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
         If x IsNot Nothing Then
             Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
             MkViewModel.UserSelectedKNType = "Element"
@@ -652,8 +650,8 @@ Partial Public Class MKPalette
 
     End Sub
     Private Sub BarButtonItem_ItemClick_1(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
-        'User wants to access Htap data dic
-        Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+        'User picks material keynotes
+        Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
         If x IsNot Nothing Then
             Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
             MkViewModel.UserSelectedKNType = "Material"
@@ -661,8 +659,8 @@ Partial Public Class MKPalette
     End Sub
 
     Private Sub BarButtonItem_ItemClick_2(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
-        'User wants to access user data dic
-        Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+        'User picks user keynotes
+        Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
         If x IsNot Nothing Then
             Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
             MkViewModel.UserSelectedKNType = "User"
@@ -681,7 +679,7 @@ Partial Public Class MKPalette
         If tb.Tag?.GetType = GetType(NS_SpecData.Keynotes) Then
             Dim kn As NS_SpecData.Keynotes = CType(tb.Tag, NS_SpecData.Keynotes)
 
-            Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+            Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
             If x IsNot Nothing Then
 
                 Dim MkViewModel As VM_Main = TryCast(x, VM_Main)
@@ -697,7 +695,7 @@ Partial Public Class MKPalette
         ElseIf tb.Tag?.GetType = GetType(NS_SpecData.Keynotes_Custom) Then
             Dim kn As NS_SpecData.Keynotes_Custom = CType(tb.Tag, NS_SpecData.Keynotes_Custom)
 
-            Dim x = FindResource("MyViewModelInstance") 'Instance of PaletteViewModel
+            Dim x = FindResource("MyViewModelInstance") 'Instance of VM_Main
             If x IsNot Nothing Then
 
                 Dim MkViewModel As VM_Main = TryCast(x, VM_Main)

@@ -116,11 +116,11 @@ Partial Public Class MKPalette
 
                         client.DefaultRequestHeaders.Add("sessionKey", SharedCode.SharedVM.Mk_Credentials.SessionToken)
 
-                        Dim obj_Specs = Await client.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress & "/mk3/specs-last-updated/" & reReadPguid.ProjectGUID & "?versionKey=" & myVM.Mk_Credentials.VersionKey)
+                        Dim lastUpdated = Await client.GetFromJsonAsync(Of NS_SpecLastUpdated.SpecLastUpdated)(SharedCode.mkAPIAddress & "/mk3/specs-last-updated/" & reReadPguid.ProjectGUID & "?versionKey=" & myVM.Mk_Credentials.VersionKey)
 
                         ' The dates are compared as text, so any difference, including formatting,
                         ' counts as an update.
-                        If obj_Specs.data.dateUpdated.ToString <> mySpecData.data.specData.specification.dateUpdated.ToString Then
+                        If lastUpdated.data.dateUpdated.ToString <> mySpecData.data.specData.specification.dateUpdated.ToString Then
                             myVM.UseCache = False
                             ' SpecGUIDHasChanged is set True on every branch; only UseCache
                             ' decides between the cache and a fresh download.

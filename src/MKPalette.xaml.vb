@@ -25,7 +25,7 @@ Partial Public Class MKPalette
     Private _rmcNode As TreeViewNode
     Private _webBrowserInitialized As Boolean = False
     Private _webBrowserMasterBIMInitialized As Boolean = False
-    Private tokenList As New List(Of String)
+    Private tokenListSpecDetail As New List(Of String)
     Private tokenListSpecLst As New List(Of String)
     Private NodeIsBeingDrgged As Boolean = False
 
@@ -145,7 +145,6 @@ Partial Public Class MKPalette
         ' ignores Revit theme changes.
         If SharedCode.darkThemeFailed = False Then
             Try
-                Dim activeTheme = Autodesk.Revit.UI.UIThemeManager.CurrentTheme
 
                 If Autodesk.Revit.UI.UIThemeManager.CurrentTheme = Autodesk.Revit.UI.UITheme.Light Then
                     SharedCode.SharedVM.RevitDarkMode = False
@@ -180,12 +179,11 @@ Partial Public Class MKPalette
                 Else
                     SharedCode.SharedVM.RevitDarkMode = True
                     'Dark Theme
-                    Dim art = System.Windows.Media.ColorConverter.ConvertFromString("#3B4453")
+                    Dim darkBackground = System.Windows.Media.ColorConverter.ConvertFromString("#3B4453")
                     ' If the conversion returns Nothing, a default Color is used, which is fully
                     ' transparent black (all channels 0).
-                    Dim col As System.Windows.Media.Color = If(art IsNot Nothing, CType(art, System.Windows.Media.Color), New System.Windows.Media.Color)
-                    Dim brush4 As New System.Windows.Media.SolidColorBrush(col)
-                    mainGrid.Background = brush4
+                    Dim col As System.Windows.Media.Color = If(darkBackground IsNot Nothing, CType(darkBackground, System.Windows.Media.Color), New System.Windows.Media.Color)
+                    mainGrid.Background = New System.Windows.Media.SolidColorBrush(col)
                     ThemeManager.SetThemeName(Me, "MK3Dark")
 
                     Dim darkReg = System.Windows.Media.ColorConverter.ConvertFromString("#8294B2")
@@ -274,8 +272,8 @@ Partial Public Class MKPalette
             ' that closing the document is never interrupted.
             If SharedCode.SharedVM.LoggedIn = True Then
                 'close current document's palette data so its updated after reloading older or newer document if there is any.
-                Dim x As New MKJsonUtils
-                x.ExportSnapFile(SharedCode.SharedVM.SelectedSpecGUID)
+                Dim jsonUtils As New MKJsonUtils
+                jsonUtils.ExportSnapFile(SharedCode.SharedVM.SelectedSpecGUID)
                 ' Clearing the selected spec and raising SpecGUIDHasChanged makes the next opened
                 ' or activated document load its own spec data, instead of the one from the closed
                 ' document.
@@ -336,10 +334,10 @@ Partial Public Class MKPalette
                         ' Any status other than OK leaves LoggedIn untouched. No login tab is
                         ' selected in that case either.
                         If response.StatusCode = HttpStatusCode.OK Then
-                            Dim mk3User = Newtonsoft.Json.JsonConvert.DeserializeObject(Of MK_Version)(response.Content.ReadAsStringAsync().Result)
+                            Dim versionReply = Newtonsoft.Json.JsonConvert.DeserializeObject(Of MK_Version)(response.Content.ReadAsStringAsync().Result)
                             ' Only a state of "1" counts as a valid session. Every other value
                             ' sends the user to the login tab.
-                            If mk3User.state = "1" Then
+                            If versionReply.state = "1" Then
                                 Dim oVM As Object = Me.FindResource("MyViewModelInstance")
                                 If oVM IsNot Nothing Then
                                     Dim VM As VM_Main = TryCast(oVM, VM_Main)

@@ -17,8 +17,8 @@ Public Class WorkSection
             For Each subnode As NodeData_SpecDetail In node.SubNodes
                 ' Every other subnode must carry a NS_SpecData.WorkSection here, or the conversion
                 ' throws.
-                Dim wrktNode As NS_SpecData.WorkSection = subnode.MkRawNodeData
-                lst.Add(New WorkSection With {.ID = wrktNode.workSectionGUID _
+                Dim workSectionData As NS_SpecData.WorkSection = subnode.MkRawNodeData
+                lst.Add(New WorkSection With {.ID = workSectionData.workSectionGUID _
                             , .Name = subnode.Number & " - " & subnode.Title _
                             , .Number = subnode.Number})
 
