@@ -16,8 +16,8 @@ Public Class Frm_Audit
 
 	Private Sub treeView_ItemDoubleTapped(sender As Object, e As ItemDoubleTappedEventArgs)
 		Try
-			Dim resources = FindResource("MyViewModelInstance") ' "MyViewModelInstance" is the Key assigned in resource
-			If resources IsNot Nothing AndAlso TypeOf resources Is VM_Audit Then
+			Dim viewModelResource = FindResource("MyViewModelInstance") ' "MyViewModelInstance" is the Key assigned in resource
+			If viewModelResource IsNot Nothing AndAlso TypeOf viewModelResource Is VM_Audit Then
 				' Perform validation or access ViewModel properties
 				Dim item As AuditKeyNotes = TryCast(e.Node.Content, AuditKeyNotes)
 
@@ -55,8 +55,8 @@ Public Class Frm_Audit
 
 	Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
 		Try
-			Dim resources = FindResource("MyViewModelInstance") ' "MyViewModelInstance" is the Key assigned in resource
-			If resources IsNot Nothing AndAlso TypeOf resources Is VM_Audit Then
+			Dim viewModelResource = FindResource("MyViewModelInstance") ' "MyViewModelInstance" is the Key assigned in resource
+			If viewModelResource IsNot Nothing AndAlso TypeOf viewModelResource Is VM_Audit Then
 				' The view model is read from the grid's DataContext, not from the resource
 				' checked above.
 				Dim viewModel As VM_Audit = DirectCast(dataGrid.DataContext, VM_Audit)

@@ -131,13 +131,13 @@ Public Class Frm_CloudIssue
                 Logger("###knNoLstBeingUsedAndSelected => " & knNoLstBeingUsedAndSelected.Count.ToString)
 
                 Dim iCount As Integer = 1
-                For Each foundWord In knNoLstBeingUsedAndSelected
-                    Logger("Finding Keynote " & foundWord & ". - " & iCount.ToString & " of " & knNoLstBeingUsedAndSelected.Count.ToString)
+                For Each keynoteNo In knNoLstBeingUsedAndSelected
+                    Logger("Finding Keynote " & keynoteNo & ". - " & iCount.ToString & " of " & knNoLstBeingUsedAndSelected.Count.ToString)
 
-                    Logger("###Processing WOrd => " & foundWord)
+                    Logger("###Processing WOrd => " & keynoteNo)
 
                     ' Perform the search.
-                    Dim findResults As PdfTextSearchResults = processor.FindText(foundWord, searchParameters)
+                    Dim findResults As PdfTextSearchResults = processor.FindText(keynoteNo, searchParameters)
                     Logger("### Found? => " & findResults.Status.ToString)
                     ' Add URL for each result found.
                     While findResults.Status = PdfTextSearchStatus.Found
@@ -145,22 +145,22 @@ Public Class Frm_CloudIssue
                         ' keynote making First throw, is only logged. The search still moves on to
                         ' the next occurrence.
                         Try
-                            Dim kns = From crow In kn_NextGenDoc Where crow.KeynoteNo = foundWord Select crow
+                            Dim matches = From row In kn_NextGenDoc Where row.KeynoteNo = keynoteNo Select row
                             ' If snapshotID is "abc" and KeynoteURL is "def", the link is
                             ' "abc/def".
-                            Dim uri = snapshotID & "/" & kns.First.KeynoteURL
+                            Dim uri = snapshotID & "/" & matches.First.KeynoteURL
 
                             Using graphics As PdfGraphics = processor.CreateGraphics()
                                 AddURL(graphics, findResults, uri)
                             End Using
 
                         Catch ex As Exception
-                            Logger("Failed with assigning URL to word => " & foundWord)
+                            Logger("Failed with assigning URL to word => " & keynoteNo)
                         End Try
                         ' Each repeated FindText call with the same word and parameters returns
                         ' the next occurrence, so the loop ends once the status is no longer
                         ' Found.
-                        findResults = processor.FindText(foundWord, searchParameters)
+                        findResults = processor.FindText(keynoteNo, searchParameters)
                     End While
                     iCount += 1
                 Next
@@ -204,17 +204,17 @@ Public Class Frm_CloudIssue
     End Function
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)
-        Dim fldr As New Forms.OpenFileDialog
-        fldr.Filter = "PDF Files|*.pdf"
-        If fldr.ShowDialog = Forms.DialogResult.OK Then
-            _VM.PdfPrintSetPath = fldr.FileName
+        Dim fileDialog As New Forms.OpenFileDialog
+        fileDialog.Filter = "PDF Files|*.pdf"
+        If fileDialog.ShowDialog = Forms.DialogResult.OK Then
+            _VM.PdfPrintSetPath = fileDialog.FileName
         End If
 
     End Sub
     Private Sub Button_Click_3(sender As Object, e As RoutedEventArgs)
-        Dim fldr As New Forms.FolderBrowserDialog
-        If fldr.ShowDialog = Forms.DialogResult.OK Then
-            _VM.PdfPrintSetPath = fldr.SelectedPath
+        Dim folderDialog As New Forms.FolderBrowserDialog
+        If folderDialog.ShowDialog = Forms.DialogResult.OK Then
+            _VM.PdfPrintSetPath = folderDialog.SelectedPath
         End If
     End Sub
 

@@ -12,9 +12,9 @@ Class MKCalloutConverter
         If TypeOf value Is List(Of mk_callout_data) Then
             If TypeOf parameter IsNot String Then Return Nothing
 
-            Dim dataListParam = CStr(parameter)
+            Dim imagePrefix = CStr(parameter)
             Return DirectCast(value, List(Of mk_callout_data)).ConvertAll(Function(data)
-                                                                              Return New With {.Key = data.ImageName, .Value = dataListParam & data.ImageName}
+                                                                              Return New With {.Key = data.ImageName, .Value = imagePrefix & data.ImageName}
                                                                           End Function).ToArray()
         Else
             Return Nothing

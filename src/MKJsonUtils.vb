@@ -100,8 +100,7 @@ Public Class MKJsonUtils
             Dim root As JArray = JArray.Parse(jsonString)
 
             ' Filter the JSON to get only expanded nodes
-            Dim expandedNodes As List(Of ExpandedNode) = FilterExpandedNodes(root)
-            Return expandedNodes
+            Return FilterExpandedNodes(root)
         Catch ex As Exception
         End Try
         Return Nothing
@@ -127,9 +126,9 @@ Public Class MKJsonUtils
     ''' <summary>
     ''' Recursive function to expand nodes of the treeview
     ''' </summary>
-    Private Sub reExpandNodes(expandedNodes As List(Of ExpandedNode), node As ObservableCollection(Of NodeData_SpecDetail))
+    Private Sub reExpandNodes(expandedNodes As List(Of ExpandedNode), nodes As ObservableCollection(Of NodeData_SpecDetail))
         ' Every level is walked, so a matching node below a collapsed parent is still expanded.
-        For Each dnode In node
+        For Each dnode In nodes
             For Each expandedNode As ExpandedNode In expandedNodes
                 If expandedNode.Number = dnode.Number Then
                     dnode.IsExpanded = True

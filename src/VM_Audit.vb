@@ -52,13 +52,13 @@ Public Class VM_Audit
 
     Private Function populateUnrelatedElementsData() As ObservableCollection(Of Audit_UnassignedElements)
 
-        Dim docv As Document = SharedCode.SharedUIApplication.ActiveUIDocument.Document
-        Dim kTable As KeynoteTable = KeynoteTable.GetKeynoteTable(docv)
+        Dim doc As Document = SharedCode.SharedUIApplication.ActiveUIDocument.Document
+        Dim kTable As KeynoteTable = KeynoteTable.GetKeynoteTable(doc)
         Dim knEntries As KeynoteEntries = kTable.GetKeyBasedTreeEntries
 
-        Dim ElementAssignments As ObservableCollection(Of Audit_UnassignedElements) = New ObservableCollection(Of Audit_UnassignedElements)
+        Dim rows As ObservableCollection(Of Audit_UnassignedElements) = New ObservableCollection(Of Audit_UnassignedElements)
 
-        Dim CollectorModels As FilteredElementCollector = New FilteredElementCollector(SharedCode.SharedUIApplication.ActiveUIDocument.Document)
+        Dim tagCollector As FilteredElementCollector = New FilteredElementCollector(SharedCode.SharedUIApplication.ActiveUIDocument.Document)
 
         ' Element types or materials, so the audit covers type-level and material keynotes, not
         ' placed instances.
@@ -70,24 +70,23 @@ Public Class VM_Audit
 
         Try
             ' If adding tags fails, the list holds only element types and materials.
-            newCollect.UnionWith(CollectorModels.OfClass(GetType(IndependentTag)))
+            newCollect.UnionWith(tagCollector.OfClass(GetType(IndependentTag)))
         Catch ex As Exception
 
         End Try
 
-        For Each oo As Element In newCollect
+        For Each elem As Element In newCollect
             Try
-                If oo.Category Is Nothing Then
+                If elem.Category Is Nothing Then
                     Continue For
-                ElseIf TypeOf oo Is IndependentTag Then
-                    Dim aa As IndependentTag = oo
-                    Dim bb As Parameter = Nothing
+                ElseIf TypeOf elem Is IndependentTag Then
+                    Dim namedByAuthor As Parameter = Nothing
                     ' A tag is kept when this parameter is absent or reads "User". Any other value
                     ' drops the tag.
-                    bb = oo.Parameter(BuiltInParameter.TYPE_IS_FAMILY_NAMED_BY_AUTHOR)
+                    namedByAuthor = elem.Parameter(BuiltInParameter.TYPE_IS_FAMILY_NAMED_BY_AUTHOR)
 
-                    If bb IsNot Nothing Then
-                        If bb.AsString = "User" Then
+                    If namedByAuthor IsNot Nothing Then
+                        If namedByAuthor.AsString = "User" Then
 
                         Else
                             Continue For
@@ -98,36 +97,36 @@ Public Class VM_Audit
 
                 Dim existingKeynote As String = ""
 
-                Dim EK As String = ""
+                Dim noteValue As String = ""
                 Try
                     ' Later non-empty reads overwrite earlier ones, so the plumbing fabrication
                     ' note wins over the isometric note, and both win over the keynote parameter.
                     ' A missing parameter throws here and is ignored. A null string compares equal
                     ' to "" in VB, so elements with no note at all are skipped below.
-                    EK = oo.Parameter(BuiltInParameter.KEYNOTE_PARAM).AsValueString
+                    noteValue = elem.Parameter(BuiltInParameter.KEYNOTE_PARAM).AsValueString
 
 
-                    existingKeynote = EK
-
-                Catch ex As Exception
-
-                End Try
-
-                Try
-                    EK = oo.Parameter(BuiltInParameter.PLUMBING_ISOMETRIC_NOTE).AsValueString
-
-
-                    If EK <> "" Then existingKeynote = EK
+                    existingKeynote = noteValue
 
                 Catch ex As Exception
 
                 End Try
 
                 Try
-                    EK = oo.Parameter(BuiltInParameter.PLUMBING_FAB_NOTE).AsValueString
+                    noteValue = elem.Parameter(BuiltInParameter.PLUMBING_ISOMETRIC_NOTE).AsValueString
 
 
-                    If EK <> "" Then existingKeynote = EK
+                    If noteValue <> "" Then existingKeynote = noteValue
+
+                Catch ex As Exception
+
+                End Try
+
+                Try
+                    noteValue = elem.Parameter(BuiltInParameter.PLUMBING_FAB_NOTE).AsValueString
+
+
+                    If noteValue <> "" Then existingKeynote = noteValue
 
                 Catch ex As Exception
 
@@ -152,9 +151,9 @@ Public Class VM_Audit
                 ' Every row starts unmodified.
                 Dim changed As Boolean = False
 
-                If docv.IsWorkshared = False Then
+                If doc.IsWorkshared = False Then
 
-                    currentowner = docv.Application.Username
+                    currentowner = doc.Application.Username
 
 
                 Else
@@ -164,10 +163,10 @@ Public Class VM_Audit
                         ' The overload fills currentowner with the holder's name. Elements not
                         ' held by another user show the current user instead. If the call throws,
                         ' the owner stays "".
-                        Dim eo As CheckoutStatus = WorksharingUtils.GetCheckoutStatus(docv, oo.Id, currentowner)
+                        Dim ownerStatus As CheckoutStatus = WorksharingUtils.GetCheckoutStatus(doc, elem.Id, currentowner)
 
-                        If eo <> CheckoutStatus.OwnedByOtherUser Then
-                            currentowner = docv.Application.Username
+                        If ownerStatus <> CheckoutStatus.OwnedByOtherUser Then
+                            currentowner = doc.Application.Username
                         End If
 
 
@@ -179,26 +178,26 @@ Public Class VM_Audit
 
                 Try
                     Dim tempData As Audit_UnassignedElements = New Audit_UnassignedElements With {
-                                .ElementName = oo.Name,
-                                .ElementCategory = oo.Category.Name,
-                                .ElementID = oo.Id.Value.ToString,
+                                .ElementName = elem.Name,
+                                .ElementCategory = elem.Category.Name,
+                                .ElementID = elem.Id.Value.ToString,
                                 .ExistingKeynote = existingKeynote,
                                 .Modified = changed,
                                 .Owner = currentowner
                                 }
 
                     Try
-                        If TypeOf oo Is FamilySymbol Then
-                            Dim fs As FamilySymbol = oo
+                        If TypeOf elem Is FamilySymbol Then
+                            Dim fs As FamilySymbol = elem
                             ' Family types display as "Family - Type".
-                            tempData.ElementName = fs.FamilyName & " - " & oo.Name
+                            tempData.ElementName = fs.FamilyName & " - " & elem.Name
                         End If
 
                     Catch ex As Exception
 
                     End Try
                     ' Any failure while building a row drops that element without a message.
-                    ElementAssignments.Add(tempData)
+                    rows.Add(tempData)
 
                 Catch ex As Exception
 
@@ -210,7 +209,7 @@ Public Class VM_Audit
             End Try
         Next
 
-        Return ElementAssignments
+        Return rows
 
 
     End Function
@@ -218,7 +217,7 @@ Public Class VM_Audit
     Private Function populateKeynotesTree() As ObservableCollection(Of AuditKeyNotes)
         Try
 
-            Dim AuditKeyNotes As ObservableCollection(Of AuditKeyNotes) = New ObservableCollection(Of AuditKeyNotes)
+            Dim rootNodes As ObservableCollection(Of AuditKeyNotes) = New ObservableCollection(Of AuditKeyNotes)
 
             ' These two entries always come before the keynote roots. They have no text, and their
             ' SubKeyNotes stays unset.
@@ -230,8 +229,8 @@ Public Class VM_Audit
                     .KeyNoteNo = "LEAVE UNASSIGNED"
                 }
 
-            AuditKeyNotes.Add(remove)
-            AuditKeyNotes.Add(leave)
+            rootNodes.Add(remove)
+            rootNodes.Add(leave)
 
             Dim kTable As KeynoteTable = KeynoteTable.GetKeynoteTable(SharedCode.SharedUIApplication.ActiveUIDocument.Document)
             Dim knEntries As KeynoteEntries = kTable.GetKeyBasedTreeEntries
@@ -249,10 +248,10 @@ Public Class VM_Audit
 
                 PopulateSubkeynotes(tempNode, kTable, knEntries)
 
-                AuditKeyNotes.Add(tempNode)
+                rootNodes.Add(tempNode)
             Next
 
-            Return AuditKeyNotes
+            Return rootNodes
         Catch ex As Exception
             MsgBox(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString)
         End Try
@@ -260,11 +259,11 @@ Public Class VM_Audit
         Return Nothing
     End Function
 
-    Private Sub PopulateSubkeynotes(_AuditKeyNotes As AuditKeyNotes, knTable As KeynoteTable, knEntries As KeynoteEntries)
+    Private Sub PopulateSubkeynotes(parentNode As AuditKeyNotes, knTable As KeynoteTable, knEntries As KeynoteEntries)
         Try
 
             ' Recursion depth follows the keynote hierarchy, with children listed in table order.
-            Dim kNodes As List(Of KeyBasedTreeEntry) = knEntries.Where(Function(x) x.ParentKey = _AuditKeyNotes.KeyNoteNo).ToList
+            Dim kNodes As List(Of KeyBasedTreeEntry) = knEntries.Where(Function(x) x.ParentKey = parentNode.KeyNoteNo).ToList
             For Each KN As KeynoteEntry In kNodes
 
 
@@ -277,7 +276,7 @@ Public Class VM_Audit
 
                 PopulateSubkeynotes(tempNode, knTable, knEntries)
 
-                _AuditKeyNotes.SubKeyNotes.Add(tempNode)
+                parentNode.SubKeyNotes.Add(tempNode)
             Next
         Catch ex As Exception
             MsgBox(ex.Message.ToString & vbNewLine & ex.StackTrace.ToString)

@@ -340,14 +340,14 @@ Public Class VM_CloudIssue
             }
             accessList.Add(accessString)
         Next
-        Dim selectedWorksection As String = ""
+        Dim selectedWorksectionIds As String = ""
         For Each sec In SelectedWorksections
             ' The section IDs are joined in selection order. For example, IDs 3, 7 and 12 give
             ' "3,7,12" once the trailing comma is removed.
-            selectedWorksection = selectedWorksection & sec.ID.ToString() & ","
+            selectedWorksectionIds = selectedWorksectionIds & sec.ID.ToString() & ","
         Next
-        If selectedWorksection.EndsWith(",") Then
-            selectedWorksection = selectedWorksection.Trim().Remove(selectedWorksection.Length - 1)
+        If selectedWorksectionIds.EndsWith(",") Then
+            selectedWorksectionIds = selectedWorksectionIds.Trim().Remove(selectedWorksectionIds.Length - 1)
         End If
 
         Dim data As New SpecSnapshot With {
@@ -359,7 +359,7 @@ Public Class VM_CloudIssue
             .accessString = accessList.ToArray(),
             .snapshotPurpose = strAppix,
             .includeAllWorkSections = isAllItemsChecked(),
-            .selectedWorkSections = selectedWorksection,
+            .selectedWorkSections = selectedWorksectionIds,
             .snapshotName = Me.CloudIssueName,
             .versionKey = SharedCode.SharedVM.Mk_Credentials.VersionKey
         }

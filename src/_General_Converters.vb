@@ -110,17 +110,17 @@ Public Class SelectedItemsConverter
 
     Private Function IValueConverter_ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         ' Convert from List(Of Object) to ObservableCollection(Of WorkSection)
-        Dim temp As New ObservableCollection(Of WorkSection)
+        Dim sections As New ObservableCollection(Of WorkSection)
         ' The value must be a List(Of Object) and every item must be a WorkSection, or CType
         ' throws.
         Dim items As List(Of Object) = CType(value, List(Of Object))
         If items IsNot Nothing Then
             For Each item As Object In items
-                temp.Add(CType(item, WorkSection))
+                sections.Add(CType(item, WorkSection))
             Next
         End If
         ' A null list still returns an empty collection, never Nothing.
-        Return temp
+        Return sections
     End Function
 End Class
 ''' <summary>
@@ -248,34 +248,34 @@ Public Class ToolTipTextConverter
 
         Select Case value?.GetType
             Case GetType(NS_SpecData.Keynotes)
-                Dim valueValueTemp As NS_SpecData.Keynotes = value
+                Dim keynote As NS_SpecData.Keynotes = value
 
-                Dim peopleGUID_UpdateBy As String = ""
+                Dim updatedByName As String = ""
                 ' Exit For keeps the first history entry when a GUID appears more than once. With
                 ' no match the name stays empty, so the text starts with " - ".
-                For Each myString As NS_SpecData.UserHistory In SharedCode.SharedVM.SpecDataRoot.data.specData.specification.userHistory
-                    If myString.peopleGUID = valueValueTemp.peopleGUID_UpdatedBy Then
-                        peopleGUID_UpdateBy = myString.peopleName
+                For Each historyEntry As NS_SpecData.UserHistory In SharedCode.SharedVM.SpecDataRoot.data.specData.specification.userHistory
+                    If historyEntry.peopleGUID = keynote.peopleGUID_UpdatedBy Then
+                        updatedByName = historyEntry.peopleName
                         Exit For
                     End If
                 Next
 
 
-                Return peopleGUID_UpdateBy & " - " & valueValueTemp.dateLastUpdated.ToString
+                Return updatedByName & " - " & keynote.dateLastUpdated.ToString
             ' Custom keynotes use their own _Custom GUID and date fields.
             Case GetType(NS_SpecData.Keynotes_Custom)
-                Dim valueValueTemp As NS_SpecData.Keynotes_Custom = value
+                Dim customKeynote As NS_SpecData.Keynotes_Custom = value
 
-                Dim peopleGUID_UpdateBy_Custom As String = ""
-                For Each myString As NS_SpecData.UserHistory In SharedCode.SharedVM.SpecDataRoot.data.specData.specification.userHistory
-                    If myString.peopleGUID = valueValueTemp.peopleGUID_UpdatedBy_Custom Then
-                        peopleGUID_UpdateBy_Custom = myString.peopleName
+                Dim updatedByName As String = ""
+                For Each historyEntry As NS_SpecData.UserHistory In SharedCode.SharedVM.SpecDataRoot.data.specData.specification.userHistory
+                    If historyEntry.peopleGUID = customKeynote.peopleGUID_UpdatedBy_Custom Then
+                        updatedByName = historyEntry.peopleName
                         Exit For
                     End If
                 Next
 
 
-                Return peopleGUID_UpdateBy_Custom & " - " & valueValueTemp.dateLastUpdated_Custom.ToString
+                Return updatedByName & " - " & customKeynote.dateLastUpdated_Custom.ToString
             Case Else
                 Return ""
         End Select
@@ -301,12 +301,12 @@ Public Class ToolTipVizabiltyConverter
 #Enable Warning BC42016 ' Conversion from 'Object' to 'Keynotes' is implied by a combination of widening and narrowing conversions.
 
             Case GetType(NS_SpecData.Keynotes)
-                Dim valueValueTemp As NS_SpecData.Keynotes = value
+                Dim keynote As NS_SpecData.Keynotes = value
 
                 If p = "keynoteText2" Then
-                    If valueValueTemp.keynoteText2 Is Nothing Then
+                    If keynote.keynoteText2 Is Nothing Then
                         Return Visibility.Collapsed
-                    ElseIf valueValueTemp.keynoteText2 = "" Then
+                    ElseIf keynote.keynoteText2 = "" Then
                         Return Visibility.Collapsed
                     Else
                         Return Visibility.Visible
@@ -315,12 +315,12 @@ Public Class ToolTipVizabiltyConverter
                     Return Visibility.Visible
                 End If
             Case GetType(NS_SpecData.Claus)
-                Dim valueValueTemp As NS_SpecData.Claus = value
+                Dim clause As NS_SpecData.Claus = value
 
                 If p = "keynoteText2" Then
-                    If valueValueTemp.keynoteText2 Is Nothing Then
+                    If clause.keynoteText2 Is Nothing Then
                         Return Visibility.Collapsed
-                    ElseIf valueValueTemp.keynoteText2 = "" Then
+                    ElseIf clause.keynoteText2 = "" Then
                         Return Visibility.Collapsed
                     Else
                         Return Visibility.Visible
@@ -329,8 +329,6 @@ Public Class ToolTipVizabiltyConverter
                     Return Visibility.Visible
                 End If
             Case GetType(NS_SpecData.Keynotes_Custom)
-                Dim valueValueTemp As NS_SpecData.Keynotes_Custom = value
-
                 If p = "keynoteText2" Then
                     ' Custom keynotes never show the secondary text line.
                     Return Visibility.Collapsed

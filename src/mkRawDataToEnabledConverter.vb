@@ -9,8 +9,6 @@ Imports System.Windows
 Public Class mkRawDataToEnabledConverter
     Implements IValueConverter
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-        value = value
-
         Return Nothing
     End Function
 
