@@ -63,11 +63,11 @@ Public Module Program
 
     ''' <summary>The envelope: always HTTP 200, state, message with display, version as text, data.</summary>
     Private Function Reply(ctx As HttpContext, state As Integer, title As String, content As String, data As JsonNode) As Task
-        Dim o As New JsonObject From {{"state", state},
+        Dim envelope As New JsonObject From {{"state", state},
             {"message", New JsonObject From {{"title", title}, {"desc", content}, {"display", New JsonObject From {{"title", If(state = 1, "", title)}, {"content", content}}}}},
             {"version", "3.0"}, {"data", data}}
         ctx.Response.ContentType = "application/json; charset=utf-8"
-        Return ctx.Response.WriteAsync(o.ToJsonString())
+        Return ctx.Response.WriteAsync(envelope.ToJsonString())
     End Function
 
     Private Function Ok(ctx As HttpContext, data As JsonNode) As Task
@@ -200,28 +200,28 @@ Public Module Program
         End If
         Dim b = Await Body(ctx)
         Dim id = Guid.NewGuid().ToString()
-        Dim version As Integer
+        Dim snapshotVersion As Integer
         SyncLock Gate
             Dim spec = FindSpec(Field(b, "specGUID"))
             If spec IsNot Nothing Then
                 Dim frozen = SpecData(spec)
                 If Not Flag(b, "includeAllWorkSections") Then
                     Dim chosen = If(Field(b, "selectedWorkSections"), "").Split(","c).Select(Function(x) x.Trim().ToLowerInvariant()).ToList()
-                    Dim wss = frozen("specification")("workSections").AsArray()
-                    For Each ws In wss.Where(Function(w) Not chosen.Contains(S(w("workSectionGUID")).ToLowerInvariant())).ToList()
-                        wss.Remove(ws)
+                    Dim workSections = frozen("specification")("workSections").AsArray()
+                    For Each ws In workSections.Where(Function(w) Not chosen.Contains(S(w("workSectionGUID")).ToLowerInvariant())).ToList()
+                        workSections.Remove(ws)
                     Next
                 End If
-                version = Directory.GetFiles(FileIn("snapshots"), "*.json").Count(Function(f) Same(S(JsonNode.Parse(File.ReadAllText(f))("specGUID")), Field(b, "specGUID"))) + 1
-                Save(FileIn(Path.Combine("snapshots", id & ".json")), New JsonObject From {{"specSnapshotID", id}, {"specVersionID", version},
+                snapshotVersion = Directory.GetFiles(FileIn("snapshots"), "*.json").Count(Function(f) Same(S(JsonNode.Parse(File.ReadAllText(f))("specGUID")), Field(b, "specGUID"))) + 1
+                Save(FileIn(Path.Combine("snapshots", id & ".json")), New JsonObject From {{"specSnapshotID", id}, {"specVersionID", snapshotVersion},
                     {"specGUID", S(frozen("specification")("specGUID"))}, {"created", Iso(Date.UtcNow)}, {"createdBy", S(user("email"))},
                     {"options", b}, {"specData", frozen}})
             End If
         End SyncLock
-        If version = 0 Then
+        If snapshotVersion = 0 Then
             Await Reply(ctx, 0, "Specification not found", "No specification has this GUID.", Nothing)
         Else
-            Await Ok(ctx, New JsonObject From {{"specVersionID", version}, {"specSnapshotID", id},
+            Await Ok(ctx, New JsonObject From {{"specVersionID", snapshotVersion}, {"specSnapshotID", id},
                                                {"linkURL", $"{ctx.Request.Scheme}://{ctx.Request.Host}/snapshots/{id}"}})
         End If
     End Function
@@ -238,27 +238,27 @@ Public Module Program
         End If
         Dim snap = JsonNode.Parse(File.ReadAllText(f))
         Dim sp = snap("specData")("specification")
-        Dim h As New StringBuilder
-        Dim E = Function(n As JsonNode) WebUtility.HtmlEncode(S(n))
-        Dim Hit = Function(a As String, n As String) If(rest <> "" AndAlso {a, n}.Any(Function(k) Same(k, rest) OrElse Same(If(k, "").Replace(" ", "_"), rest)), " class=""hit""", "")
-        h.Append($"<!DOCTYPE html><html><head><meta charset=""utf-8""><title>{E(sp("projectName"))} - {E(sp("specificationName"))}</title>")
-        h.Append("<style>body{font-family:sans-serif;margin:2em}.hit{background:#ffe680}small{color:#666}</style></head><body>")
-        h.Append($"<h1>{E(sp("projectName"))} - {E(sp("specificationName"))}</h1><p><small>Snapshot {E(snap("specVersionID"))}, {E(snap("created"))}</small></p>")
+        Dim page As New StringBuilder
+        Dim Encode = Function(n As JsonNode) WebUtility.HtmlEncode(S(n))
+        Dim HitClass = Function(a As String, n As String) If(rest <> "" AndAlso {a, n}.Any(Function(k) Same(k, rest) OrElse Same(If(k, "").Replace(" ", "_"), rest)), " class=""hit""", "")
+        page.Append($"<!DOCTYPE html><html><head><meta charset=""utf-8""><title>{Encode(sp("projectName"))} - {Encode(sp("specificationName"))}</title>")
+        page.Append("<style>body{font-family:sans-serif;margin:2em}.hit{background:#ffe680}small{color:#666}</style></head><body>")
+        page.Append($"<h1>{Encode(sp("projectName"))} - {Encode(sp("specificationName"))}</h1><p><small>Snapshot {Encode(snap("specVersionID"))}, {Encode(snap("created"))}</small></p>")
         For Each ws In sp("workSections").AsArray()
-            h.Append($"<h2 id=""{E(ws("workSectionGUID"))}""{Hit(S(ws("workSectionGUID")), S(ws("workSectionCBINumber")))}>{E(ws("workSectionCBINumber"))} {E(ws("workSectionTitle"))}</h2>")
+            page.Append($"<h2 id=""{Encode(ws("workSectionGUID"))}""{HitClass(S(ws("workSectionGUID")), S(ws("workSectionCBINumber")))}>{Encode(ws("workSectionCBINumber"))} {Encode(ws("workSectionTitle"))}</h2>")
             For Each cl In ws("clauses").AsArray().Where(Function(c) Not Same(S(c("isSoftDeleted")), "true"))
-                h.Append($"<h3 id=""{E(cl("clauseGUID"))}""{Hit(S(cl("clauseGUID")), S(cl("clauseNumber")))}>{E(cl("clauseNumber"))} {E(cl("clauseTitle"))}</h3><ul>")
+                page.Append($"<h3 id=""{Encode(cl("clauseGUID"))}""{HitClass(S(cl("clauseGUID")), S(cl("clauseNumber")))}>{Encode(cl("clauseNumber"))} {Encode(cl("clauseTitle"))}</h3><ul>")
                 For Each k In cl("keynotes").AsArray().Where(Function(x) Not x("isDeleted").GetValue(Of Boolean)())
-                    h.Append($"<li id=""{E(k("keynoteGUID"))}""{Hit(S(k("keynoteGUID")), S(k("keynoteID_Dortedex")))}><b>{E(k("keynoteID_Dortedex"))}</b> {E(k("keynoteText"))} <small>{E(k("keynoteText2"))}</small></li>")
+                    page.Append($"<li id=""{Encode(k("keynoteGUID"))}""{HitClass(S(k("keynoteGUID")), S(k("keynoteID_Dortedex")))}><b>{Encode(k("keynoteID_Dortedex"))}</b> {Encode(k("keynoteText"))} <small>{Encode(k("keynoteText2"))}</small></li>")
                 Next
-                h.Append("</ul>")
+                page.Append("</ul>")
             Next
         Next
-        h.Append("<h2>Project Keynotes</h2><ul>")
+        page.Append("<h2>Project Keynotes</h2><ul>")
         For Each k In snap("specData")("keynotes_Custom").AsArray().Where(Function(x) Not x("isDeleted_Custom").GetValue(Of Boolean)())
-            h.Append($"<li id=""{E(k("keynoteGUID_Custom"))}""{Hit(S(k("keynoteGUID_Custom")), S(k("keynoteID_Custom")))}><b>{E(k("keynoteID_Custom"))}</b> {E(k("keynoteText_Custom"))} <small>{E(k("keynoteText2_Custom"))}</small></li>")
+            page.Append($"<li id=""{Encode(k("keynoteGUID_Custom"))}""{HitClass(S(k("keynoteGUID_Custom")), S(k("keynoteID_Custom")))}><b>{Encode(k("keynoteID_Custom"))}</b> {Encode(k("keynoteText_Custom"))} <small>{Encode(k("keynoteText2_Custom"))}</small></li>")
         Next
-        h.Append("</ul><script>var e=document.querySelector('.hit');if(e)e.scrollIntoView();</script></body></html>")
-        Return ctx.Response.WriteAsync(h.ToString())
+        page.Append("</ul><script>var e=document.querySelector('.hit');if(e)e.scrollIntoView();</script></body></html>")
+        Return ctx.Response.WriteAsync(page.ToString())
     End Function
 End Module

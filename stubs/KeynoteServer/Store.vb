@@ -65,34 +65,34 @@ Public Module Store
     ''' <summary>Fills the keys the seed leaves out, and the alias keys the add-in may read.</summary>
     Private Sub Normalize(spec As JsonObject)
         Dim sp = spec("specification")
-        Dim d = S(sp("dateUpdated"))
+        Dim specUpdated = S(sp("dateUpdated"))
         Dim who = S(sp("userHistory")(0)("peopleGUID"))
         For Each ws In sp("workSections").AsArray()
             For Each cl As JsonObject In ws("clauses").AsArray()
-                Def(cl, "isSoftDeleted", "false")
-                Def(cl, "keynoteText2", Nothing)
+                SetDefault(cl, "isSoftDeleted", "false")
+                SetDefault(cl, "keynoteText2", Nothing)
                 For Each k As JsonObject In cl("keynotes").AsArray()
-                    Def(k, "keynoteText2", "")
-                    Def(k, "dateLastUpdated", d)
-                    Def(k, "peopleGUID_UpdatedBy", who)
-                    Def(k, "isDeleted", False)
-                    Def(k, "isActive", True)
-                    Def(k, "isDortedexGenerated", True)
+                    SetDefault(k, "keynoteText2", "")
+                    SetDefault(k, "dateLastUpdated", specUpdated)
+                    SetDefault(k, "peopleGUID_UpdatedBy", who)
+                    SetDefault(k, "isDeleted", False)
+                    SetDefault(k, "isActive", True)
+                    SetDefault(k, "isDortedexGenerated", True)
                     k("keynoteID_Masterspec") = S(k("keynoteID_Dortedex"))
                     k("isMasterspecGenerated") = k("isDortedexGenerated").GetValue(Of Boolean)()
                 Next
             Next
         Next
         For Each k As JsonObject In spec("keynotes_Custom").AsArray()
-            Def(k, "keynoteText2_Custom", "")
-            Def(k, "dateLastUpdated_Custom", d)
-            Def(k, "peopleGUID_UpdatedBy_Custom", who)
-            Def(k, "isDeleted_Custom", False)
-            Def(k, "isActive_Custom", True)
+            SetDefault(k, "keynoteText2_Custom", "")
+            SetDefault(k, "dateLastUpdated_Custom", specUpdated)
+            SetDefault(k, "peopleGUID_UpdatedBy_Custom", who)
+            SetDefault(k, "isDeleted_Custom", False)
+            SetDefault(k, "isActive_Custom", True)
         Next
     End Sub
 
-    Private Sub Def(o As JsonObject, key As String, value As JsonNode)
+    Private Sub SetDefault(o As JsonObject, key As String, value As JsonNode)
         If Not o.ContainsKey(key) Then o(key) = value
     End Sub
 
@@ -175,19 +175,19 @@ Public Module Store
     Public Function AddClauseKeynote(b As JsonObject, user As JsonObject, stamp As String) As JsonObject
         Dim hit = AllClauses().FirstOrDefault(Function(x) Same(S(x.Clause("clauseGUID")), Field(b, "clauseGUID")))
         If hit.Spec Is Nothing Then Throw New ApiError("Clause not found")
-        Dim kns = hit.Clause("keynotes").AsArray()
-        Dim n = kns.Select(Function(k) Tail(S(k("keynoteID_Dortedex")))).DefaultIfEmpty(0).Max() + 1
+        Dim keynotes = hit.Clause("keynotes").AsArray()
+        Dim n = keynotes.Select(Function(k) LastNumber(S(k("keynoteID_Dortedex")))).DefaultIfEmpty(0).Max() + 1
         Dim id = S(hit.Clause("clauseNumber")).Replace(" ", "_") & "." & n
         Dim guid = Field(b, "keynoteGUID")
         If String.IsNullOrEmpty(guid) Then guid = System.Guid.NewGuid().ToString()
-        kns.Add(New JsonObject From {{"keynoteGUID", guid}, {"keynoteID_Dortedex", id}, {"keynoteID_Masterspec", id},
+        keynotes.Add(New JsonObject From {{"keynoteGUID", guid}, {"keynoteID_Dortedex", id}, {"keynoteID_Masterspec", id},
                 {"keynoteText", If(Field(b, "keynoteText"), "")}, {"keynoteText2", If(Field(b, "keynoteText2"), "")},
                 {"dateLastUpdated", stamp}, {"peopleGUID_UpdatedBy", S(user("peopleGUID"))}, {"isDeleted", False},
                 {"isActive", True}, {"isDortedexGenerated", False}, {"isMasterspecGenerated", False}})
         Return hit.Spec
     End Function
 
-    Private Function Tail(id As String) As Integer
+    Private Function LastNumber(id As String) As Integer
         Dim n As Integer
         Integer.TryParse(If(id, "").Split("."c).Last(), n)
         Return n

@@ -37,14 +37,14 @@ Public Class FileTests
 
     <Fact>
     Public Sub CredentialsFile_DecryptsAsLogUserInReadsIt()
-        Dim file = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Masterkey\activationR3.txt"
-        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Dim credentialsPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Masterkey\activationR3.txt"
+        Directory.CreateDirectory(Path.GetDirectoryName(credentialsPath))
         Dim cryp As New EncryptStr("MasterKey")
-        Using w As New StreamWriter(file, False)
+        Using w As New StreamWriter(credentialsPath, False)
             w.WriteLine(String.Join("|##|", {"winuser", "ann@example.com", "pa|ss wörd", "session-key"}.Select(Function(s) cryp.EncryptData(s))))
         End Using
 
-        Dim fields = Split(IO.File.ReadAllText(file), "|##|")
+        Dim fields = Split(File.ReadAllText(credentialsPath), "|##|")
         Dim reader As New EncryptStr("MasterKey")
         Assert.Equal({"ann@example.com", "pa|ss wörd", "session-key"}, {reader.DecryptData(fields(1)), reader.DecryptData(fields(2)), reader.DecryptData(fields(3))})
     End Sub

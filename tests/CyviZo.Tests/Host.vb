@@ -128,10 +128,10 @@ Public Module Host
 
     ''' <summary>The element's clause link as "WS|clause|value|text", or Nothing.</summary>
     Public Function LinkOf(el As Element) As String
-        Dim s = Schema.Lookup(New Guid("985ab044-84d9-4a41-9fba-6da7025c8e4e"))
-        Dim e = el.GetEntity(s)
-        If Not e.IsValid() Then Return Nothing
-        Return String.Join("|", {"WS_GUID", "Cluase_GUID", "Cluase_KeyValue", "Cluase_KeyText"}.Select(Function(f) e.Get(Of String)(s.GetField(f))))
+        Dim linkSchema = Schema.Lookup(New Guid("985ab044-84d9-4a41-9fba-6da7025c8e4e"))
+        Dim link = el.GetEntity(linkSchema)
+        If Not link.IsValid() Then Return Nothing
+        Return String.Join("|", {"WS_GUID", "Cluase_GUID", "Cluase_KeyValue", "Cluase_KeyText"}.Select(Function(f) link.Get(Of String)(linkSchema.GetField(f))))
     End Function
 
     Public Function Param(el As Element, b As BuiltInParameter) As String
