@@ -38,14 +38,14 @@ Public Class KeynoteDropHandler
         ' Only "Element", "Material" and "User" post a command. Any other value posts nothing.
         ' Posted commands run after this handler returns.
         If SharedVM.UserSelectedKNType = "Element" Then
-            Dim commandId2 As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.ElementKeynote)
-            document.Application.PostCommand(commandId2)
+            Dim commandId As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.ElementKeynote)
+            document.Application.PostCommand(commandId)
         ElseIf SharedVM.UserSelectedKNType = "Material" Then
-            Dim commandId2 As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.MaterialKeynote)
-            document.Application.PostCommand(commandId2)
+            Dim commandId As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.MaterialKeynote)
+            document.Application.PostCommand(commandId)
         ElseIf SharedVM.UserSelectedKNType = "User" Then
-            Dim commandId2 As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.UserKeynote)
-            document.Application.PostCommand(commandId2)
+            Dim commandId As RevitCommandId = RevitCommandId.LookupPostableCommandId(PostableCommand.UserKeynote)
+            document.Application.PostCommand(commandId)
         End If
     End Sub
 End Class

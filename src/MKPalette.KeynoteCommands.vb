@@ -78,7 +78,7 @@ Partial Public Class MKPalette
 
         Dim nd As NodeData_SpecDetail
         Dim keynoteItem As Keynotes
-        Dim cn As NS_SpecData.Keynotes_Custom
+        Dim customKeynote As NS_SpecData.Keynotes_Custom
         Dim editData As EditKeynoteData
         Dim ed As EditKeynoteData
         Dim clauseData As Claus
@@ -113,7 +113,7 @@ Partial Public Class MKPalette
                 vmMainNS.modifyKeynote(_rmcNode, clauseData.clauseGUID, clauseData.clauseNumber, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False, False)
             End If
         Else
-            cn = _rmcNode.Content.MkRawNodeData
+            customKeynote = _rmcNode.Content.MkRawNodeData
             editData = New EditKeynoteData With {
                 .isCustomKN = True,
                 .KeynoteNumber = nd.Number,
@@ -132,7 +132,7 @@ Partial Public Class MKPalette
 
 
             If ed IsNot Nothing Then
-                vmMainNS.modifyKeynote(_rmcNode, cn.keynoteGUID_Custom, ed.KeynoteNumber, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False, True)
+                vmMainNS.modifyKeynote(_rmcNode, customKeynote.keynoteGUID_Custom, ed.KeynoteNumber, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False, True)
             End If
 
         End If
@@ -150,29 +150,29 @@ Partial Public Class MKPalette
     Private Sub mi_Delete_Click(sender As Object, e As RoutedEventArgs)
         Dim nd As NodeData_SpecDetail
         nd = _rmcNode.Content
-        Dim KeynoteLabel As NS_SpecData.Keynotes
-        Dim CustKeynoteLabel As Keynotes_Custom
+        Dim keynote As NS_SpecData.Keynotes
+        Dim customKeynote As Keynotes_Custom
 
         ' Across these handlers, the sixth modifyKeynote argument is True only for delete, and the
         ' seventh is True only for custom keynotes.
         If nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Keynotes) Then
-            KeynoteLabel = nd.MkRawNodeData
+            keynote = nd.MkRawNodeData
             Dim vm1 As Object
             vm1 = FindResource("MyViewModelInstance")
             If Not vm1 Is Nothing Then
                 Dim vmMainNS As VM_Main = TryCast(vm1, VM_Main)
-                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Dortedex, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), True, False)
+                vmMainNS.modifyKeynote(_rmcNode, keynote.keynoteGUID, keynote.keynoteID_Dortedex, SharedCode.formatCaseString(keynote.keynoteText), SharedCode.formatCaseString(keynote.keynoteText2), True, False)
             End If
 
 
         ElseIf nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Keynotes_Custom) Then
-            CustKeynoteLabel = nd.MkRawNodeData
+            customKeynote = nd.MkRawNodeData
 
             Dim vm2 As Object
             vm2 = FindResource("MyViewModelInstance")
             If Not vm2 Is Nothing Then
                 Dim vmMainNS As VM_Main = TryCast(vm2, VM_Main)
-                vmMainNS.modifyKeynote(_rmcNode, CustKeynoteLabel.keynoteGUID_Custom, CustKeynoteLabel.keynoteID_Custom, SharedCode.formatCaseString(CustKeynoteLabel.keynoteText_Custom), SharedCode.formatCaseString(CustKeynoteLabel.keynoteText2_Custom), True, True)
+                vmMainNS.modifyKeynote(_rmcNode, customKeynote.keynoteGUID_Custom, customKeynote.keynoteID_Custom, SharedCode.formatCaseString(customKeynote.keynoteText_Custom), SharedCode.formatCaseString(customKeynote.keynoteText2_Custom), True, True)
             End If
 
         ElseIf nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Claus) Then
@@ -184,29 +184,29 @@ Partial Public Class MKPalette
     Private Sub mi_Reinstate_Click(sender As Object, e As RoutedEventArgs)
         Dim nd As NodeData_SpecDetail
         nd = _rmcNode.Content
-        Dim KeynoteLabel As NS_SpecData.Keynotes
-        Dim CustKeynoteLabel As Keynotes_Custom
+        Dim keynote As NS_SpecData.Keynotes
+        Dim customKeynote As Keynotes_Custom
 
         If nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Keynotes) Then
-            KeynoteLabel = nd.MkRawNodeData
+            keynote = nd.MkRawNodeData
             Dim vm1 As Object
             vm1 = FindResource("MyViewModelInstance")
             If Not vm1 Is Nothing Then
                 Dim vmMainNS As VM_Main = TryCast(vm1, VM_Main)
                 ' Reinstating sends the stored texts back unchanged with the delete flag cleared,
                 ' so the wording stays the same.
-                vmMainNS.modifyKeynote(_rmcNode, KeynoteLabel.keynoteGUID, KeynoteLabel.keynoteID_Dortedex, SharedCode.formatCaseString(KeynoteLabel.keynoteText), SharedCode.formatCaseString(KeynoteLabel.keynoteText2), False, False)
+                vmMainNS.modifyKeynote(_rmcNode, keynote.keynoteGUID, keynote.keynoteID_Dortedex, SharedCode.formatCaseString(keynote.keynoteText), SharedCode.formatCaseString(keynote.keynoteText2), False, False)
 
             End If
 
         ElseIf nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Keynotes_Custom) Then
-            CustKeynoteLabel = nd.MkRawNodeData
+            customKeynote = nd.MkRawNodeData
 
             Dim vm2 As Object
             vm2 = FindResource("MyViewModelInstance")
             If Not vm2 Is Nothing Then
                 Dim vmMainNS As VM_Main = TryCast(vm2, VM_Main)
-                vmMainNS.modifyKeynote(_rmcNode, CustKeynoteLabel.keynoteGUID_Custom, CustKeynoteLabel.keynoteID_Custom, SharedCode.formatCaseString(CustKeynoteLabel.keynoteText_Custom), SharedCode.formatCaseString(CustKeynoteLabel.keynoteText2_Custom), False, True)
+                vmMainNS.modifyKeynote(_rmcNode, customKeynote.keynoteGUID_Custom, customKeynote.keynoteID_Custom, SharedCode.formatCaseString(customKeynote.keynoteText_Custom), SharedCode.formatCaseString(customKeynote.keynoteText2_Custom), False, True)
             End If
 
         ElseIf nd.MkRawNodeData.GetType = GetType(CyviZo.NS_SpecData.Claus) Then
@@ -234,7 +234,7 @@ Partial Public Class MKPalette
                 ' A new keynote is added only under a clause. Any other parent type is ignored
                 ' silently.
                 If rObj.GetType = GetType(CyviZo.NS_SpecData.Claus) Then
-                    Dim openDialog2 As New EditKeynote
+                    Dim openDialog As New EditKeynote
                     Dim editData = New EditKeynoteData With {
                         .isCustomKN = False,
                         .KeynoteNumber = "",
@@ -243,15 +243,15 @@ Partial Public Class MKPalette
                         .isClaus = False,
                         .isAddKeynote = True
                     }
-                    Dim ed2 = openDialog2.editKeynote(editData)
-                    If ed2 IsNot Nothing Then
+                    Dim ed = openDialog.editKeynote(editData)
+                    If ed IsNot Nothing Then
                         ' No number is passed for a standard keynote; only the custom path
                         ' supplies one from the dialog.
-                        SharedVM.addKeynote(ClauseNode, Nothing, SharedCode.formatCaseString(ed2.KeynoteText), SharedCode.formatCaseString(ed2.KeynoteText2), False)
+                        SharedVM.addKeynote(ClauseNode, Nothing, SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), False)
                     End If
                 End If
             Else
-                Dim openDialog2 As New EditKeynote
+                Dim openDialog As New EditKeynote
                 Dim editData = New EditKeynoteData With {
                     .isCustomKN = True,
                     .KeynoteNumber = "",
@@ -269,9 +269,9 @@ Partial Public Class MKPalette
                 Next
                 editData.pKeynoteNumbers = chNumber
 
-                Dim ed2 = openDialog2.editKeynote(editData)
-                If ed2 IsNot Nothing Then
-                    SharedVM.addKeynote(pNode, SharedCode.formatCaseString(ed2.KeynoteNumber), SharedCode.formatCaseString(ed2.KeynoteText), SharedCode.formatCaseString(ed2.KeynoteText2), True)
+                Dim ed = openDialog.editKeynote(editData)
+                If ed IsNot Nothing Then
+                    SharedVM.addKeynote(pNode, SharedCode.formatCaseString(ed.KeynoteNumber), SharedCode.formatCaseString(ed.KeynoteText), SharedCode.formatCaseString(ed.KeynoteText2), True)
                 End If
 
             End If

@@ -86,9 +86,9 @@ Partial Public Class MKPalette
 
                 ' This finds the current practice's group again and regroups it by project, sorted
                 ' by project name.
-                Dim groupSharedData_projectName2 = groupSharedData_Practice.Where(Function(e) e.First.practiceName = itmPractice.Key.ToString).FirstOrDefault.ToList.GroupBy(Function(e) e.projectName).OrderBy(Function(e) e.Key)
+                Dim groupSharedData_projectName = groupSharedData_Practice.Where(Function(e) e.First.practiceName = itmPractice.Key.ToString).FirstOrDefault.ToList.GroupBy(Function(e) e.projectName).OrderBy(Function(e) e.Key)
 
-                For Each itmProject In groupSharedData_projectName2
+                For Each itmProject In groupSharedData_projectName
                     Dim projectNode_SpecSummary As New NodeData_SpecSummary With {.Id = Guid.NewGuid().ToString(), .Title = itmProject.Key.ToString(), .Level = 2, .SubNodes = New ObservableCollection(Of NodeData_SpecSummary), .ParentNode = companyNode_SpecSummary.Id}
 
 
@@ -219,22 +219,22 @@ Partial Public Class MKPalette
 
         Dim myViewModel As Object = FindResource("MyViewModelInstance")
         If myViewModel IsNot Nothing Then
-            Dim myViewModel2 As VM_Main = TryCast(myViewModel, VM_Main)
+            Dim myVM As VM_Main = TryCast(myViewModel, VM_Main)
 
             ' The first filtering snapshots the full detail tree. Every later filter, and clearing
             ' the editor, restores from this snapshot.
-            If myViewModel2.MkNodeInfo_SpecDetailUnFiltered Is Nothing Then
-                myViewModel2.MkNodeInfo_SpecDetailUnFiltered = myViewModel2.MkNodeInfo_SpecDetail
+            If myVM.MkNodeInfo_SpecDetailUnFiltered Is Nothing Then
+                myVM.MkNodeInfo_SpecDetailUnFiltered = myVM.MkNodeInfo_SpecDetail
             End If
 
-            myViewModel2.MkNodeInfo_SpecDetail = myViewModel2.MkNodeInfo_SpecDetailUnFiltered
+            myVM.MkNodeInfo_SpecDetail = myVM.MkNodeInfo_SpecDetailUnFiltered
 
             If tokenListSpecDetail.Count > 0 Then
 
                 For Each tItm In tokenListSpecDetail
                     Dim newFilteredNodes As New List(Of NodeData_SpecDetail)
                     Dim newFilteredNodesAll As New List(Of NodeData_SpecDetail)
-                    For Each uItm In myViewModel2.MkNodeInfo_SpecDetail
+                    For Each uItm In myVM.MkNodeInfo_SpecDetail
 
                         ' The match is a case-insensitive substring test, because tokens are
                         ' stored lowercased.
@@ -291,7 +291,7 @@ Partial Public Class MKPalette
 
                     Next
 
-                    myViewModel2.MkNodeInfo_SpecDetail = MkNodeInfo_SpecDetail
+                    myVM.MkNodeInfo_SpecDetail = MkNodeInfo_SpecDetail
 
                     Try
                         treeView_SpecDetail.ExpandAll()
@@ -302,7 +302,7 @@ Partial Public Class MKPalette
                 Next
             Else
 
-                myViewModel2.MkNodeInfo_SpecDetail = myViewModel2.MkNodeInfo_SpecDetailUnFiltered
+                myVM.MkNodeInfo_SpecDetail = myVM.MkNodeInfo_SpecDetailUnFiltered
 
             End If
 
