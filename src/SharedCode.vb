@@ -1156,8 +1156,7 @@ canceledit:
 
         Dim l_MasterkeyElements As New List(Of cl_ExistingRevitElements)
 
-        Dim knSchema As Schema:
-                knSchema = Schema.Lookup(schemaGuid)
+        Dim knSchema As Schema = Schema.Lookup(schemaGuid)
 
         If (knSchema Is Nothing) Then
             Return l_MasterkeyElements
