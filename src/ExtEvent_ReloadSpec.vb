@@ -27,12 +27,12 @@ Public Class ExtEvent_ReloadSpec
 		Dim gKt As Autodesk.Revit.DB.KeynoteTable = Autodesk.Revit.DB.KeynoteTable.GetKeynoteTable(app.ActiveUIDocument.Document)
 
 		If app.ActiveUIDocument.Document.IsWorkshared Then
-			Dim om = ""
-			Dim os As Autodesk.Revit.DB.CheckoutStatus = WorksharingUtils.GetCheckoutStatus(app.ActiveUIDocument.Document, gKt.Id, om)
+			Dim tableOwner = ""
+			Dim tableStatus As Autodesk.Revit.DB.CheckoutStatus = WorksharingUtils.GetCheckoutStatus(app.ActiveUIDocument.Document, gKt.Id, tableOwner)
 
 			' Stops before any reload so the table is not edited while another user holds it.
-			If os = CheckoutStatus.OwnedByOtherUser Then
-				Dim msg As String = "The Keynote Table is currently checked out by " & om & ". Please try again later."
+			If tableStatus = CheckoutStatus.OwnedByOtherUser Then
+				Dim msg As String = "The Keynote Table is currently checked out by " & tableOwner & ". Please try again later."
 				TaskDialog.Show("Keynote Table Checked Out", msg)
 				SharedVM.PBarVisibility = Visibility.Hidden
 				ManRefresh = False
